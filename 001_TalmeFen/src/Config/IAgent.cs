@@ -1,0 +1,6 @@
+namespace TalmeFen.Config
+{
+    public interface IAgent : IAgentModel
+    {
+    }
+}

@@ -1,0 +1,7 @@
+namespace TalmeFen.Config
+{
+    public interface IAgentModel
+    {
+        AgentModel GetModel();
+    }
+}

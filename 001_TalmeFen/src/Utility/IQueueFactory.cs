@@ -1,0 +1,7 @@
+namespace TalmeFen.Utility
+{
+    public interface IQueueFactory
+    {
+        IQueue Create();
+    }
+}

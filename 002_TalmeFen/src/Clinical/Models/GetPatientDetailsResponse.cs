@@ -1,0 +1,11 @@
+using calvovio.library.domain;
+
+namespace TalmeFen.Clinical.Models;
+
+/// <summary>
+/// Result is null-able at runtime despite the non-nullable declaration.
+/// </summary>
+public class GetPatientDetailsResponse : AbstractClinicalResponse
+{
+    public patient Result { get; set; }
+}

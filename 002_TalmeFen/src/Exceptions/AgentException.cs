@@ -1,0 +1,7 @@
+namespace TalmeFen.Exceptions;
+public class AgentException : Exception
+{
+    public AgentException(string message) : base(message)
+    {
+    }
+}

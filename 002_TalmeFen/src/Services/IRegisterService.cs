@@ -1,0 +1,9 @@
+namespace TalmeFen.Services;
+
+public interface IRegisterService
+{
+	/// <summary>
+	/// Registration entry point, invoked synchronously.
+	/// </summary>
+	void RegisterEmPaccWeb();
+}

@@ -1,0 +1,11 @@
+using TalmeFen.Api;
+
+namespace TalmeFen.Utility;
+
+public interface IAgentChannelFactory
+{
+	/// <summary>
+	/// Each call yields an agent channel instance.
+	/// </summary>
+	IAgentChannel Create();
+}

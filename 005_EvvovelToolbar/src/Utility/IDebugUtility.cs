@@ -1,0 +1,7 @@
+namespace EvvovelToolbar.Utility
+{
+    public interface IDebugUtility
+    {
+        bool IsDebug { get; }
+    }
+}

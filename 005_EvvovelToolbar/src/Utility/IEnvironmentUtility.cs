@@ -1,0 +1,7 @@
+namespace EvvovelToolbar.Utility
+{
+    public interface IEnvironmentUtility
+    {
+        void Exit(int exitCode = 0);
+    }
+}

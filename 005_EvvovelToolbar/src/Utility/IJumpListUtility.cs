@@ -1,0 +1,10 @@
+using System.Windows.Shell;
+
+namespace EvvovelToolbar.Utility
+{
+    public interface IJumpListUtility
+    {
+        void AddItem(JumpTask jumpTask);
+        void CompleteJumpList();
+    }
+}

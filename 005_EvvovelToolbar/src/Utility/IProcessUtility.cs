@@ -1,0 +1,7 @@
+namespace EvvovelToolbar.Utility
+{
+    public interface IProcessUtility
+    {
+        void Start(string fileName);
+    }
+}

@@ -1,0 +1,7 @@
+namespace EvvovelToolbar.Utility
+{
+    public interface IToolbarFactory
+    {
+        IToolbar GetInstance();
+    }
+}

@@ -1,0 +1,4 @@
+namespace calvovio.library {
+    public abstract partial class EmisBaseApi : cls_EMIS, IClinicalAPI {
+    }
+}
