@@ -19,7 +19,7 @@ namespace EmPaccWebRegister
                 {
                     // Creating an instance is the registration probe: success means the CLSID is
                     // already registered and nothing else runs.
-                    Activator.CreateInstance(Type.GetTypeFromCLSID(typeof(PatientAccessEMISWeb).GUID));
+                    Activator.CreateInstance(ComClass.FromClsid(typeof(PatientAccessEMISWeb).GUID));
                 }
                 catch (COMException e)
                 {
