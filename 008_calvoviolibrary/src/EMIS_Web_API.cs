@@ -40,7 +40,7 @@ namespace calvovio.library
             {
                 // The COM class is created from its CLSID, so an unregistered component fails here
                 // rather than when the interop assembly loads.
-                Type objAPItype = Type.GetTypeFromCLSID(typeof(Em_Pacc_WEB.PatientAccessEMISWeb).GUID);
+                Type objAPItype = ComClass.FromClsid(typeof(Em_Pacc_WEB.PatientAccessEMISWeb).GUID);
                 objAPI = (IPatientAccessEmisWeb)Activator.CreateInstance(objAPItype);
             }
             catch (System.Runtime.InteropServices.COMException ex)
@@ -72,7 +72,7 @@ namespace calvovio.library
             // stays unset for a short time after Setup returns, and any failure there is not seen
             // by Setup.
             System.Threading.Tasks.Task.Run(() => {
-                organisation org = primary_organisation();
+                domain.organisation org = primary_organisation();
                 OrganisationGuid = org.GUID?.ToLower();
             });
 

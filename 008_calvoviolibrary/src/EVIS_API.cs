@@ -3,12 +3,13 @@ using System.Collections.Generic;
 using System.Collections.Specialized;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using calvovio.server;
 
 namespace calvovio.library
 {
-	public class EVIS_API : IClinicalAPI
+	public class INPS_Vision_API : IClinicalAPI
 	{
+		public enum Platforms { LanNew, LanOld, Aeros }
+
 		private const int MAX_REQUEST_ID = 19999;
 
 		private const int MIN_REQUEST_ID = 10000;
@@ -33,7 +34,7 @@ namespace calvovio.library
 
 		private IClinicalAPI.PatientCallErrorEventHandler PatientCallErrorEvent;
 
-		public EVIS_API()
+		public INPS_Vision_API()
 		{
 			Responses = new Dictionary<int, EVISResponse>();
 		}
@@ -47,7 +48,17 @@ namespace calvovio.library
 
 			set
 			{
+				// Replies arrive as the session's Receive event; moving the handler with the
+				// session keeps ReceiveResponse listening to the current one only.
+				if(_VcComSession != null)
+				{
+					_VcComSession.Receive -= ReceiveResponse;
+				}
 				_VcComSession = value;
+				if(_VcComSession != null)
+				{
+					_VcComSession.Receive += ReceiveResponse;
+				}
 			}
 		}
 
@@ -296,7 +307,7 @@ namespace calvovio.library
 							slotTime = DateTime.Parse(utcSlotTimeString);
 
 							// Our assumption is that it's always coming from GMT time zone.
-							var tizoneInfo = TimeZoneInfo.FindSystemTimeZoneById("GMT Standard Time"); // Time zone is hardcoded because our client is in UK.
+							var tizoneInfo = TimeZoneConverter.TZConvert.GetTimeZoneInfo("GMT Standard Time"); // Time zone is hardcoded because our client is in UK.
 							slotTime = TimeZoneInfo.ConvertTimeToUtc(slotTime, tizoneInfo);
 						}
 						catch(Exception ex)
@@ -605,6 +616,11 @@ namespace calvovio.library
 			throw new NotImplementedException();
 		}
 
+		domain.appointment_slot_type_list IClinicalAPI.appointment_slot_types => get_appointment_slot_types();
+		IEnumerable<domain.site> IClinicalAPI.locations => get_locations();
+		IEnumerable<appointment_owner> IClinicalAPI.appointment_owners => get_appointment_owners();
+		string IClinicalAPI.attach(string id, domain.patient_attachment_info info, domain.patient_attachment_data[] attachments, bool dryRun) => patient_attach(id, info, attachments, dryRun);
+		string IClinicalAPI.base_attach(string id, domain.patient_attachment_info info, IEnumerable<string> freeText, IEnumerable<domain.coded_data> codes) => base_attach(id, info, freeText, codes, new domain.attachment_url[0], new domain.patient_attachment_data[0]);
 		public IEnumerable<appointment_owner> get_appointment_owners()
 		{
 			throw new NotImplementedException();

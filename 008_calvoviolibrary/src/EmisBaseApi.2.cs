@@ -1,6 +1,5 @@
 extern alias ns1;
 using ns1::Em_Pacc_WEB;
-using IniFile;
 using System;
 using System.Collections;
 using System.Runtime.CompilerServices;
@@ -10,28 +9,14 @@ using wiggly.lib;
 using System.Windows.Forms;
 using System.Xml;
 using System.IO;
-using ADODB;
 using Microsoft.VisualBasic;
 using calvovio.library.domain;
-using calvovio.library.Exceptions;
 using System.Security.Policy;
-using calvovio.library.Enums;
 
 namespace calvovio.library
 {
-    abstract public class EmisBaseApi : cls_EMIS, IClinicalAPI
+    abstract public partial class EmisBaseApi : cls_EMIS, IClinicalAPI
     {
-        protected XMLLogFile _logger;
-
-        abstract public bool is_active();
-
-        abstract protected int EmisGetBase64AttachmentData(string sessionId, int patientId, string documentId, ref object xmlAttachment, ref object error, ref object outcome);
-        abstract protected int EmisGetAttachments(string sessionId, int patientId, ref object medicalRecordXml, ref object error, ref object outcome);
-        abstract protected int EmisGetPatientDemographics(string sessionId, int patientId, ref object outputXml, ref object error, ref object outcome);
-        abstract protected int EmisGetCurrentPatientID(string sessionId, ref int patientId, ref object error, ref object outcome);
-        abstract protected int EmisSwapPatient(string sessionId, int patientId, ref object error, ref object outcome);
-        abstract protected int EmisGetMatchedPatient(string sessionId, string matchedTerms, ref object matchedLists, ref object error, ref object outcome);
-
         /// <summary>
         /// Fetches one document for a patient. Both ids are required, and the patient id must
         /// convert to an integer. A return of 1 from the call means it ran. The outcome then means

@@ -7,16 +7,8 @@ using calvovio.library.domain;
 
 namespace calvovio.library
 {
-    public abstract class EmisBaseApi : cls_EMIS, IClinicalAPI
+    public abstract partial class EmisBaseApi : cls_EMIS, IClinicalAPI
     {
-        protected XMLLogFile _logger;
-
-        protected abstract int EmisGetMatchedPatient(string sessionId, string matchedTerms, ref object matchedLists, ref object error, ref object outcome);
-        protected abstract int EmisGetOrganisation(string sessionId, ref object organisationXml, ref object error, ref object outcome);
-        protected abstract int EmisGetCurrentUser(string sessionId, ref object outputXml, ref object error, ref object outcome);
-
-        protected abstract int EmisGetPatientAppointments(string sessionId, string patientId, string fromDate, string endDate, ref object patientAppointments, ref object error, ref object outcome);
-
         /// <summary>
         /// Returns the DBID of the first Patient under PatientMatches/PatientList. Throws when the
         /// ID is empty, the call fails, access is denied or the patient is not found.
@@ -225,7 +217,7 @@ namespace calvovio.library
 
         /// <summary>
         /// appointment.Site arrives holding a location ID and leaves holding that location's name.
-        /// It is set to null if no location has that ID. ConsultingStaff is null when no staff DbId
+        /// It is set to null if no location has that ID. ConsultingStaff is null when no staff ID
         /// matches.
         /// </summary>
         private void GetExtraAppointmentDetails(ref appointment_slot appointment, domain.location[] locations, staff_list staff)
@@ -243,7 +235,7 @@ namespace calvovio.library
 
             var consultingStaffId = appointment.ConsultingStaffId;
             var staffMember =
-                staff.FirstOrDefault(x => x.DbId == consultingStaffId);
+                staff.FirstOrDefault(x => x.ID == consultingStaffId);
             appointment.ConsultingStaff = staffMember;
         }
 

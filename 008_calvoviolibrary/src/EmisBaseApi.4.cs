@@ -120,7 +120,7 @@ namespace calvovio.library {
                     // appointment is dropped from the filtered result.
                     if(slotListXml is object)
                     {
-                        var slot = slotListXml.SelectNodes("SlotList/Slot").Cast<XmlNode>().Where(slotNode => slotNode.SelectSingleNode("SlotID")?.InnerText == appt.SlotId).FirstOrDefault();
+                        var slot = slotListXml.SelectNodes("SlotList/Slot").Cast<XmlNode>().Where(slotNode => slotNode.SelectSingleNode("SlotID")?.InnerText == appt.Id).FirstOrDefault();
                         if (slot is object)
                         {
                             var slotTypeId = ModCALVOVIO.ChkXMLNode(slot.SelectSingleNode("Type/TypeID"));

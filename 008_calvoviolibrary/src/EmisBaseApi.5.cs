@@ -1,6 +1,5 @@
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using miscore.common;
 using System;
 using System.IO;
 using System.Runtime.CompilerServices;

@@ -106,8 +106,10 @@ namespace calvovio.library
             }
         }
 
-        public event IClinicalAPI.PatientCallInEventHandler PatientCallIn;
-        public event IClinicalAPI.PatientCallErrorEventHandler PatientCallError;
+        public event IClinicalAPI.PatientCallInEventHandler PatientCallIn { add { PatientCallInEvent += value; } remove { PatientCallInEvent -= value; } }
+        private IClinicalAPI.PatientCallInEventHandler PatientCallInEvent;
+        public event IClinicalAPI.PatientCallErrorEventHandler PatientCallError { add { PatientCallErrorEvent += value; } remove { PatientCallErrorEvent -= value; } }
+        private IClinicalAPI.PatientCallErrorEventHandler PatientCallErrorEvent;
         /// <summary>
         /// These parameter names are the keys that identify a connection.
         /// </summary>
@@ -343,7 +345,7 @@ namespace calvovio.library
                 // Converts the attach time to UK time before it is formatted into AssignedDate
                 // strings, which carry no offset. This overwrites info.DateAttached, so the
                 // caller's object holds the converted time afterwards.
-                info.DateAttached = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(info.DateAttached, "GMT Standard Time");
+                info.DateAttached = TimeZoneInfo.ConvertTime(info.DateAttached, TimeZoneConverter.TZConvert.GetTimeZoneInfo("GMT Standard Time"));
 
                 var sb = new StringBuilder();
                 var x = new XmlWriterSettings() { OmitXmlDeclaration = true };

@@ -43,7 +43,7 @@ namespace calvovio.library
 
             try {
                 this.objAPI = (EM_PACC.PatientAccess_20100519)Activator.CreateInstance(
-                    Marshal.GetTypeFromCLSID(new Guid("C005A110-81AE-4989-8167-AF71508BDCC6"))
+                    ComClass.FromClsid(new Guid("C005A110-81AE-4989-8167-AF71508BDCC6"))
                     );
             }
             catch (Exception ex) {

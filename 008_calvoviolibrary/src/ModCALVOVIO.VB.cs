@@ -14,14 +14,15 @@ namespace calvovio.library
     /// Shared helpers for record text, code mapping, telephone splitting, COM server paths, file
     /// versions, stream hashing and window lookup.
     /// </summary>
-    internal static class ModCALVOVIO
+    [StandardModule]
+    public static partial class ModCALVOVIO
     {
         /// <summary>
         /// Accepted date layouts, from most to least specific: with seconds, with minutes, then
         /// date only. Months are numeric or abbreviated names, so both "2024-3-7 9:05" and
         /// "7-Mar-2024" shapes fit.
         /// </summary>
-        internal static string[] INPUT_ATTRIBUTE_DATE_FORMATS = { "yyyy-M-d H:mm:ss", "yyyy-M-d H:mm", "yyyy-M-d", "d-MMM-yyyy H:mm:ss", "d-MMM-yyyy H:mm", "d-MMM-yyyy" };
+        public static string[] INPUT_ATTRIBUTE_DATE_FORMATS = { "yyyy-M-d H:mm:ss", "yyyy-M-d H:mm", "yyyy-M-d", "d-MMM-yyyy H:mm:ss", "d-MMM-yyyy H:mm", "d-MMM-yyyy" };
 
         public static int XML_Ver = 1;
         /// <summary>

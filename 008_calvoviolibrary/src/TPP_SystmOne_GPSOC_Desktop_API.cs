@@ -920,7 +920,7 @@ namespace calvovio.library
                         if (DateTime.Compare(sta, minDateTime) >= 0)
                         {
                             // This returns local time, convert it to UTC time
-                            TimeZoneInfo srcTime = TimeZoneInfo.FindSystemTimeZoneById("GMT Standard Time");
+                            TimeZoneInfo srcTime = TimeZoneConverter.TZConvert.GetTimeZoneInfo("GMT Standard Time");
                             sta = TimeZoneInfo.ConvertTimeToUtc(sta, srcTime);
                             Dictionary<string, string> tmp = new Dictionary<string, string>();
                             if (!ReferenceEquals(appt.Comments, null))
@@ -1071,7 +1071,7 @@ namespace calvovio.library
                 throw new ArgumentNullException("id");
 
             // The attached time is re-expressed in UK local time before sending.
-            info.DateAttached = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(info.DateAttached, "GMT Standard Time");
+            info.DateAttached = TimeZoneInfo.ConvertTime(info.DateAttached, TimeZoneConverter.TZConvert.GetTimeZoneInfo("GMT Standard Time"));
 
             string returnIdOfUploadedDocument;
             var filesToDelete = new List<string>();
@@ -2799,6 +2799,11 @@ namespace calvovio.library
                 return arrTmp;
             }
         }
+        appointment_slot_type_list IClinicalAPI.appointment_slot_types => get_appointment_slot_types();
+        IEnumerable<site> IClinicalAPI.locations => get_locations();
+        IEnumerable<appointment_owner> IClinicalAPI.appointment_owners => get_appointment_owners();
+        string IClinicalAPI.attach(string id, patient_attachment_info info, patient_attachment_data[] attachments, bool dryRun) => patient_attach(id, info, attachments, dryRun);
+        string IClinicalAPI.base_attach(string id, patient_attachment_info info, IEnumerable<string> freeText, IEnumerable<coded_data> codes) => base_attach(id, info, freeText, codes, new attachment_url[0], new patient_attachment_data[0]);
        public IEnumerable<appointment_owner> get_appointment_owners()
        {
            staff_list stfilist = staff_list();

@@ -1,4 +1,3 @@
-using Hashing;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using calvovio;
@@ -434,7 +433,7 @@ namespace calvovio.library
             }
 
             var date = this.CombinedDateTime(fromSessionNode.SelectSingleNode("Date"), fromSlotNode.SelectSingleNode("StartTime"));
-            var gmtTimeZone = TimeZoneInfo.FindSystemTimeZoneById("GMT Standard Time");
+            var gmtTimeZone = TimeZoneConverter.TZConvert.GetTimeZoneInfo("GMT Standard Time");
             // The session date and slot start time are read as UK wall-clock time, converted to
             // UTC through the "GMT Standard Time" zone and then to this machine's local time. A
             // slot at 09:00 on a summer date is 08:00 UTC, so it shows as 09:00 on a UK-configured

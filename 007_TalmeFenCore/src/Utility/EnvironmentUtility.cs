@@ -6,10 +6,11 @@ namespace TalmeFen.Core.Utility;
 public class EnvironmentUtility: IEnvironmentUtility
 {
     /// <summary>
-    /// Environment.ProcessPath can be null, and the null-forgiving operator only silences the
-    /// warning, so callers may still receive null.
+    /// The program's own file: the entry assembly's, which under Mono (where the process file is
+    /// the runtime) is still the program. GetEntryAssembly can be null, and the null-forgiving
+    /// operator only silences the warning, so callers may still receive null.
     /// </summary>
-    public string ProcessPath { get { return Environment.ProcessPath!; } }
+    public string ProcessPath { get { return Assembly.GetEntryAssembly()?.Location!; } }
     public string MachineName { get { return Environment.MachineName; } }
     public string Version { get { return Environment.Version.ToString(); } }
 

@@ -4,7 +4,7 @@ using System.Linq;
 
 namespace calvovio.library.domain.mock
 {
-  class coded_data
+  public class coded_data
   {
     /// <summary>
     /// Scheme label shared by every entry in the catalogue below. All of them are tagged with this

@@ -5,7 +5,7 @@ namespace calvovio.library.domain.mock {
     /// Mock patient used as sample data without a database. It adds a self-check against search
     /// criteria and factory methods, one per sample, each named after the sample's ID.
     /// </summary>
-    class patient : domain.patient {
+    public class patient : domain.patient {
         /// <summary>
         /// Parameterless so the object initialiser in make can set the inherited properties.
         /// </summary>

@@ -1,4 +1,4 @@
-namespace calvovio.library.emis.request
+namespace calvovio.library.class42.request
 {
     using System;
     using System.Xml;
