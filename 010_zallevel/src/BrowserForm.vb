@@ -3,7 +3,7 @@ Imports zallevel.Controls
 Public Class BrowserForm
     Implements IBrowserForm
 
-    Public ReadOnly Property IsClosed As Boolean
+    Public ReadOnly Property IsClosed As Boolean Implements IBrowserForm.IsClosed
     Public Property SwitchingMode As Boolean = False Implements IBrowserForm.SwitchingMode
 
     Private Property IBrowserForm_WindowState As FormWindowState Implements IBrowserForm.WindowState

@@ -17,6 +17,7 @@ Public Interface IClinicalUIInteractionManager
   ReadOnly Property Organisation As calvovio.library.domain.organisation
   ReadOnly Property Staff As calvovio.library.domain.staff
   ReadOnly Property APIID As ClinicalAPI.identifiers
+  ReadOnly Property ClinicalActive As Boolean
 
   ' WARNING : do not change method signatures of these events
   Event UserLoggedIn(sender As Object, e As EventArgs)

@@ -38,7 +38,7 @@ Public Class ClinicalUIInteractionManager
     Private _staff As calvovio.library.domain.staff
     Private _organisation As calvovio.library.domain.organisation
 
-    Property ClinicalActive As Boolean
+    Property ClinicalActive As Boolean Implements IClinicalUIInteractionManager.ClinicalActive
         Get
             Return clincalActive
         End Get

@@ -2,9 +2,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 Imports calvovio.library
 Imports calvovio.library.domain
-Imports calvovio.library.extensions.date_conversion
 Imports Microsoft.Web.WebView2.WinForms
-Imports WebViewResponse = Browser.API.domain.GeneralResponses.WebViewResponse
 Imports staff = zallevel.domain.staff
 Imports zallevelDomain = zallevel.domain
 Imports System.Runtime.InteropServices

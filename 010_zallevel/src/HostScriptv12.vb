@@ -1,5 +1,4 @@
 Imports System.Threading.Tasks
-Imports usync = uTasks.Threading
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography
 Imports System.Runtime.InteropServices

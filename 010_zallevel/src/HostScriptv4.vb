@@ -11,7 +11,7 @@ Public Class HostScriptv4
                                   If String.IsNullOrEmpty(minsAfter) Then
                                       Throw New ArgumentNullException(NameOf(minsAfter))
                                   End If
-                                  Dim retval As domain.bookedAppointments = ClinicalSystem.BookedAppointments(CInt(minsBefore), CInt(minsAfter))
+                                  Dim retval As domain.bookedAppointments = domain.bookedAppointments.From(ClinicalSystem.BookedAppointments(CInt(minsBefore), CInt(minsAfter)))
                                   Return retval
                               End Function)
     End Function

@@ -8,4 +8,5 @@ Public Interface IBrowserForm
   Sub SetInJavaScriptRepo(name As String,functionsObject as Object)
   Sub Logout()
   Property SwitchingMode As Boolean
+  ReadOnly Property IsClosed As Boolean
 End Interface

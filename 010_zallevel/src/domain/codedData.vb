@@ -1,7 +1,4 @@
-Imports seven.library
 Imports calvovio.library
-Imports calvovio.library.enumerations
-Imports calvovio.web.javascript
 
 Namespace domain
 Public Class codedDataWithValue

@@ -138,7 +138,7 @@ Public Class codedDataList
 
     Public ReadOnly Property BP() As codedDataList
         Get
-            Return Matches("246..", READCode.MatchingOptions.like, userPreferences.ValidityPeriodForObservations)
+            Return Matches("246..", READCode.MatchingOptions.Partial, userPreferences.ValidityPeriodForObservations)
         End Get
     End Property
 

@@ -1,6 +1,4 @@
 Imports calvovio.library
-Imports calvovio.library.enumerations
-Imports seven.framework
 
 Namespace domain
 Public Class appointmentSlots

@@ -19,7 +19,7 @@ Public Class patient_search_results
     End Sub
 
     Friend Shared Function Empty() As patient_search_results
-        Return New patient_search_results With {.outcome = Outcomes.NoMatches}
+        Return New patient_search_results With {.outcome = Outcomes.InsufficientCriteria}
     End Function
 End Class
 End Namespace
