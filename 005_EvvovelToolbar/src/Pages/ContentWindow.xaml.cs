@@ -10,15 +10,6 @@ using zallevel;
 
 namespace EvvovelToolbar.Pages
 {
-  public interface IContentWindow
-  {
-    double Left { get; set; }
-    double Top { get; set; }
-    void Show();
-    void Close();
-    bool Activate();
-  }
-
   public partial class ContentWindow: ReactiveWindow<IContentViewModel>, IContentWindow
   {
     public ContentWindow(IContentViewModel viewModel)

@@ -20,10 +20,8 @@ using System.Reactive.Disposables;
 using EvvovelToolbar.Enums;
 using EvvovelToolbar.Models;
 using System.Xml.Linq;
-using zallevel.utility;
 using EvvovelToolbar.Services;
 using System.Diagnostics;
-using zallevel.Models;
 using System.Windows.Media.Animation;
 using System.Reflection;
 using System.Timers;
@@ -31,45 +29,6 @@ using System.Reactive.Linq;
 
 namespace EvvovelToolbar.Pages
 {
-    /// <summary>
-    /// State and commands the toolbar view binds to: position, width, menus, status message box,
-    /// minimised-window badge and clinical connection.
-    /// </summary>
-    public interface IMainViewModel
-    {
-        ICoreWebView2Utility ToolbarBrowser { get; set; }
-        Uri ToolbarAddress { get; set; }
-        double ToolbarWidth { get; set; }
-        double ToolbarYLocation { get; set; }
-        double ToolbarXLocation { get; set; }
-        bool SwitchingMode { get; set; }
-        EvvovelToolbar.Models.BurgerMenuItemModel[] BurgerMenuItems{ get; set; }
-        bool ShowMessageBox { get; set; }
-        MessageBoxModel MessageBox { get; set; }
-        bool ShowMinimisedWindow { get; set; }
-        EvvovelToolbar.Models.MinimisedWindowModel MinimisedWindow { get; set; }
-        bool ClinicalConnected { get; set; }
-        bool IsWebViewReady { get; set; }
-        OpenModes? OpenMode { get; set; }
-        string MinimisedPath { get; set; }
-
-        ReactiveCommand<Unit, Unit> ToolbarOpenDevTools { get; }
-        ReactiveCommand<Unit, Unit> ToolbarReload { get; }
-        ReactiveCommand<Unit, Unit> WindowOpenDevTools { get; }
-        ReactiveCommand<Unit, Unit> WindowReload { get; }
-        ReactiveCommand<Unit, Unit> ToggleWindow { get; }
-        ReactiveCommand<Unit, Unit> OnClose { get; }
-        ReactiveCommand<Unit, Unit> ToolbarOpenSupportWindow { get; }
-        ReactiveCommand<Unit, Unit> LogoutSso { get; }
-        ReactiveCommand<Unit, Unit> SwitchToDesktopMode { get; }
-        ReactiveCommand<OpenWindowEventArgs, Unit> OpenWindow { get; }
-
-
-        event EventHandler WindowOpenDevToolsEvent;
-        event EventHandler WindowReloadEvent;
-        event EventHandler ToggleWindowEvent;
-    }
-
     /// <summary>
     /// View model for the toolbar window. It tracks the clinical link, relays its state to the page
     /// as script events, and persists the toolbar's position and open mode.
@@ -297,7 +256,7 @@ namespace EvvovelToolbar.Pages
                 processUtility.Start("https://support.toolbar-vendor.example/support/home"); 
             });
 
-            LogoutSso = ReactiveCommand.Create(() => browserEventService.SendJavascriptEvent(ToolbarBrowser, "logoutSso"));
+            LogoutSso = ReactiveCommand.Create(() => { browserEventService.SendJavascriptEvent(ToolbarBrowser, "logoutSso"); });
 
             OpenWindow = ReactiveCommand.Create<OpenWindowEventArgs>(item => toolbarBrowserFunctions.OpenWindow(item.Height, item.Width, item.Path));
 
@@ -429,36 +388,36 @@ namespace EvvovelToolbar.Pages
         }
 
         /// <summary>
-        /// Maps the clinical state to a status name for the page script. Only RunningLoggedIn
+        /// Maps the clinical state to a status name for the page script. Only LoggedIn
         /// counts as connected, and any state not listed is reported as unknown.
         /// </summary>
         private void OnClinicalStateChange(ClinicalUIInteractionManager.States clinicalState)
         {
-            ConnectionStates connectionState;
+            string connectionState;
             bool clinicalConnected = false;
 
             switch (clinicalState)
             {
-                case ClinicalUIInteractionManager.States.Paused:
-                    connectionState = ConnectionStates.disconnected;
+                case ClinicalUIInteractionManager.States.LoggedOut:
+                    connectionState = "disconnected";
                     break;
 
-                case ClinicalUIInteractionManager.States.RunningLoggedIn:
-                    connectionState = ConnectionStates.storing;
+                case ClinicalUIInteractionManager.States.LoggedIn:
+                    connectionState = "storing";
                     clinicalConnected = true;
                     break;
 
-                case ClinicalUIInteractionManager.States.Initial:
-                    connectionState = ConnectionStates.waiting;
+                case ClinicalUIInteractionManager.States.Connecting:
+                    connectionState = "waiting";
                     break;
 
                 default:
-                    connectionState = ConnectionStates.unknown;
+                    connectionState = "unknown";
                     break;
             }
 
             this.ClinicalConnected = clinicalConnected;
-            browserEventService.SendJavascriptEvent(this.ToolbarBrowser, "clinicalStateChanged", connectionState.ToString());
+            browserEventService.SendJavascriptEvent(this.ToolbarBrowser, "clinicalStateChanged", new { detail = connectionState });
         }
 
         private void OnUserLoggedIn()

@@ -17,7 +17,6 @@ using MahApps.Metro.IconPacks;
 using System.Reactive.Linq;
 using EvvovelToolbar.Services;
 using System.Threading.Tasks;
-using zallevel.Models;
 
 namespace EvvovelToolbar.Pages
 {
@@ -191,7 +190,7 @@ namespace EvvovelToolbar.Pages
 
                 toolbar.Closing += (s, e) =>
                 {
-                    toolbarFunctions.SetToolbarState(isOpen: false);
+                    toolbarFunctions.SetToolbarState(state: false);
 
                     // Logout happens only when the toolbar closes while the browser window is not
                     // open; if either window stays open, the session stays signed in.
@@ -202,7 +201,7 @@ namespace EvvovelToolbar.Pages
                 };
 
                 toolbar.Show(url);
-                toolbarFunctions.SetToolbarState(isOpen: true);
+                toolbarFunctions.SetToolbarState(state: true);
             }
             else
             {
@@ -229,7 +228,7 @@ namespace EvvovelToolbar.Pages
                 browserForm.SetInJavaScriptRepo("browserType", new BrowserType("full"));
                 browserForm.Closing += (s, e) =>
                 {
-                    toolbarFunctions.SetDesktopState(isOpen: false);
+                    toolbarFunctions.SetDesktopState(state: false);
 
                     // This mirrors the toolbar: the session is logged out only when the last of
                     // the two windows closes.
@@ -240,7 +239,7 @@ namespace EvvovelToolbar.Pages
                 };
 
                 browserForm.Show();
-                toolbarFunctions.SetDesktopState(isOpen: true);
+                toolbarFunctions.SetDesktopState(state: true);
             }
             else
             {

@@ -11,7 +11,7 @@ namespace EvvovelToolbar.Pages
       ViewModel = viewModel;
       InitializeComponent();
       // The icon is set in code because it comes from the resources file rather than XAML.
-      NotifyIcon.Icon = Resources.evvovel_desktop_client;
+      NotifyIcon.Icon = Properties.Resources.evvovel_desktop_client;
       this.WhenActivated(disposableRegistration =>
       {        
         // Binding Config
