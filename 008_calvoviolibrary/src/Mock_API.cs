@@ -79,15 +79,15 @@ namespace calvovio.library
                 // id after the call.
                 info.Id = Guid.NewGuid().ToString();
                 // Only the first element of attachments is kept. Any further elements are not
-                // stored.
+                // stored, and with none (a reading or coding only) the data stays null.
                 domain.mock.patient_attachment newAttachment = new domain.mock.patient_attachment()
                 {
                     info = info,
-                    data = attachments[0]
+                    data = attachments?.FirstOrDefault()
                 };
 
                 domain.mock.patient_attachment_list patientAttachments;
-                // Each patient's list is created lazily on that patient's first stored attachment.
+                // Each patient's lists are created lazily on that patient's first stored attachment.
                 if (_attachmentLists.ContainsKey(id))
                 {
                     patientAttachments = _attachmentLists[id];
@@ -96,10 +96,15 @@ namespace calvovio.library
                 {
                     patientAttachments = new domain.mock.patient_attachment_list();
                     _attachmentLists.Add(id, patientAttachments);
+                    _downloadLists.Add(id, new domain.patient_attachment_download_list());
                 }
 
                 // Guid ids make a duplicate key in the patient's list practically impossible.
                 patientAttachments.Add(newAttachment.info.Id, newAttachment);
+                // The listing entry patient_attachments returns for it.
+                var download = new domain.patient_attachment_download() { Id = info.Id, DateAttached = info.DateAttached, FileName = newAttachment.data?.Name, FileSize = newAttachment.data?.Data?.Length.ToString(), Comments = info.HeadingTitleAndDetailLooselyFormatted, StaffId = info.StaffId, StaffGUID = info.StaffGUID };
+                download.Coding.AddRange(info.Coding);
+                _downloadLists[id].Add(download);
                 attachmentId = newAttachment.info.Id;
             }
 
