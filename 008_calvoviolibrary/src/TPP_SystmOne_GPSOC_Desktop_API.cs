@@ -194,10 +194,13 @@ namespace calvovio.library
 
         /// <summary>
         /// Probes the socket with a zero-byte non-blocking send. The socket's original blocking
-        /// mode is restored afterwards in every case.
+        /// mode is restored afterwards in every case. A socket never connected is not probed:
+        /// Mono answers a zero-byte send on it without an error.
         /// </summary>
         private bool IsConnected(Socket socket)
         {
+            if (!socket.Connected)
+                return false;
             bool blockingState = socket.Blocking;
             bool result;   // NB, socket.Connected property is no use - it only returns for the most recent *send*
 
