@@ -12,6 +12,6 @@ namespace TalmeFen
     {
         event EventHandler<string> NewLogEntry;
 
-        void AddLogEntry(string entry);
+        void AddLogEntry(string entry, bool isError = false);
     }
 }

@@ -1,6 +1,5 @@
 using System;
 using TalmeFen.Config;
-using TalmeFen.Forms;
 
 namespace TalmeFen
 {
@@ -27,6 +26,7 @@ namespace TalmeFen
         void EvvovelSuccessStatus();
         void ClinicalFailStatus(string entry);
         void ClinicalSuccessStatus();
+        void ClinicalProgressStatus();
         void SetClinicalSystem(ClinicalSystemId id);
         void ConfigMissingStatus();
     }

@@ -12,6 +12,7 @@ namespace TalmeFen.Api
     {
         bool Subscribed { get; }
         void OnAgentChange(Action<AgentDataModel> callback);
+        void OnAgentDeleted(Action callback);
         void SendConnectionStatus(string status);
         Task Subscribe();
         Task Unsubscribe();

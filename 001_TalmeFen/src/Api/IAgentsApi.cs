@@ -5,11 +5,14 @@ using GraphQL;
 namespace TalmeFen.Api
 {
     /// <summary>
-    /// GraphQL calls that register the agent by ODS code and read its settings.
+    /// GraphQL calls that get the agent's pairing code, report its connection, read its settings
+    /// and step it down.
     /// </summary>
     public interface IAgentsApi
     {
-        Task<GraphQLResponse<CreateAgentDetailsResponse>> SaveAgentDetails(string odsCode);
+        Task<GraphQLResponse<GetAgentCodeResponse>> GetAgentCode();
+        Task<GraphQLResponse<UpdateAgentLastSeenResponse>> UpdateLastSeen(bool connected);
         Task<GraphQLResponse<GetAgentSettingsResponse>> GetAgentSettings();
+        Task StepDown();
     }
 }

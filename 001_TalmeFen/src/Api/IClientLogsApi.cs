@@ -3,10 +3,10 @@ using System.Threading.Tasks;
 namespace TalmeFen.Api
 {
     /// <summary>
-    /// Sends an error with its method and request; the bool reports whether posting succeeded.
+    /// Sends an error message to the service's client log.
     /// </summary>
     public interface IClientLogsApi
     {
-        Task<bool> Post(string error, string method, object request);
+        Task<bool> Post(string message);
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using TalmeFen.Models;
+using Microsoft.Extensions.Options;
 using Newtonsoft.Json;
 using SocketIOClient;
 
@@ -23,7 +24,7 @@ namespace TalmeFen.Api
         public TouchClinicalTasksChannel(
             IBaseSocketIO socketIO,
             Config.IAgent agent,
-            Config.AppSettings appSettings
+            IOptions<Config.AppSettings> appSettings
         )
         {
             channel = new BaseChannel(socketIO, appSettings, $"touchTasks.wcms.{agent.WcmsId}", "presence");

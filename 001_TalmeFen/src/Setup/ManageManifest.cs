@@ -1,3 +1,4 @@
+using TalmeFen.Core.Utility;
 using TalmeFen.Utility;
 
 namespace TalmeFen.Setup

@@ -3,6 +3,7 @@ using TalmeFen.Api.GraphQLModels;
 using TalmeFen.Config;
 using Microsoft.Extensions.Options;
 using Newtonsoft.Json;
+using Agent = TalmeFen.Api.GraphQLModels.Agent;
 
 namespace TalmeFen.Api
 {

@@ -2,7 +2,7 @@ using calvovio.library;
 using calvovio.library.domain;
 using TalmeFen.Clinical.Models;
 using TalmeFen.Config;
-using TalmeFen.Models.AgentDataModel;
+using static TalmeFen.Models.AgentDataModel;
 using TalmeFen.Utility;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Options;
@@ -11,7 +11,6 @@ using Newtonsoft.Json;
 using TalmeFen.Core.Models;
 using TalmeFen.Api;
 using TalmeFen.Models.EventArgs;
-using TalmeFen.Resources;
 using TalmeFen.Services;
 
 namespace TalmeFen.Clinical
@@ -135,7 +134,7 @@ namespace TalmeFen.Clinical
             {
                 ActivationRequired?.Invoke(this, new ActivationRequiredEventArgs(new ActivateEmisMessage()
                 {
-                    ClinicalId = ApiId,
+                    ClinicalId = (calvovio.library.ClinicalAPI.identifiers)ApiId,
                     Host = connectionParams["host"] ?? "",
                     Db = connectionParams["db"] ?? "",
                     SupplierId = connectionParams["supplier_id"] ?? ""
@@ -602,11 +601,11 @@ namespace TalmeFen.Clinical
 						Disconnect(ex.Message);
 						// ShouldRetry is true only when a StepDownAgent handler exists and agrees.
 						resultObj.ShouldRetry = StepDownAgent is not null
-						&& await StepDownAgent(new StepDownAgentEventArgs(clinicalApiUnreachable: true));
+						&& await StepDownAgent(new StepDownAgentEventArgs(apiOnly: true));
 					}
 					else if (messageLower.Contains("unable to add data to patient records") && StepDownAgent is not null)
 					{
-						resultObj.ShouldRetry = await StepDownAgent(new StepDownAgentEventArgs(clinicalApiUnreachable: false));
+						resultObj.ShouldRetry = await StepDownAgent(new StepDownAgentEventArgs(apiOnly: false));
 					}
 				}
 

@@ -1,9 +1,37 @@
 using System;
+using Microsoft.Extensions.Configuration;
+using Newtonsoft.Json.Linq;
 
 namespace TalmeFen.Config;
 
 public class AppSettings : AppSettingsModel
 {
+    /// <summary>
+    /// Starts from the built-in settings (Properties/appsettings.prod.json).
+    /// </summary>
+    public AppSettings()
+    {
+        using (var stream = new MemoryStream(Properties.Resources.appsettings_prod_json))
+        {
+            var model = new ConfigurationBuilder().AddJsonStream(stream).Build().Get<AppSettingsModel>();
+            CopyValues(this, model);
+        }
+    }
+
+    /// <summary>
+    /// Copies the values the JSON sets over the current ones; the path of the settings file stays.
+    /// </summary>
+    public void LoadFromString(string json)
+    {
+        var model = JObject.Parse(json).ToObject<AppSettingsModel>();
+        var path = PathToSettingsFile;
+        if (model != null)
+        {
+            CopyValues(this, model);
+            PathToSettingsFile = path;
+        }
+    }
+
     public new bool UseTestApis => base.UseTestApis ?? !IsProduction();
 
 	public new string Protocol { 

@@ -5,6 +5,7 @@ namespace TalmeFen.Config;
 
 public class AppSettingsModel : AbstractConfig
 {
+    public LoggingModel Logging { get; set; } = null!;
     public PollingModel Polling { get; set; } = null!;
     public string ChannelPrefix => Environment switch
 	{
@@ -48,6 +49,16 @@ public class AppSettingsModel : AbstractConfig
     public string ApiPath { get; set; } = null!;
     public string GraphQLPath { get; set; } = null!;
     public string UpdateFeed { get; set; } = null!;
+
+    public class LoggingModel
+    {
+        public LogLevelModel LogLevel { get; set; } = null!;
+
+        public class LogLevelModel
+        {
+            public string TalmeFenSwitch { get; set; } = null!;
+        }
+    }
 
     public class PollingModel
     {

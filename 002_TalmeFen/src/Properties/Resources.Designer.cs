@@ -48,6 +48,16 @@ namespace TalmeFen.Properties {
         }
         
         /// <summary>
+        ///   Looks up a localized resource of type System.Byte[].
+        /// </summary>
+        internal static byte[] appsettings_prod_json {
+            get {
+                object obj = ResourceManager.GetObject("appsettings_prod_json", resourceCulture);
+                return ((byte[])(obj));
+            }
+        }
+        
+        /// <summary>
         ///   Looks up a localized string.
         /// </summary>
         internal static string Log {

@@ -37,7 +37,7 @@ public class AgentUpdateService : IAgentUpdateService
         AgentLoaded = false;
 
         string appDataPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
-        fullPathToAgent = Path.Combine(appDataPath, "ExampleVendor/ExampleService", config.Value.PathToAgentFile ?? "");
+        fullPathToAgent = Path.Combine(appDataPath, "MineFen/TalmeFen", config.Value.PathToAgentFile ?? "");
     }
 
     public void SaveAgentFile(IAgent _agent)

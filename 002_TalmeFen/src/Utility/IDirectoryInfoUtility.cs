@@ -1,0 +1,9 @@
+namespace TalmeFen.Utility
+{
+    /// <summary>
+    /// A directory that IFileUtility.CreateDirectory made.
+    /// </summary>
+    public interface IDirectoryInfoUtility
+    {
+    }
+}

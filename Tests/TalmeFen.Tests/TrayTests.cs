@@ -1,0 +1,141 @@
+using System;
+using System.Diagnostics;
+using System.Linq;
+using System.Reflection;
+using System.Threading.Tasks;
+using System.Windows.Forms;
+using SimpleInjector;
+using TalmeFen.Config;
+using TalmeFen.Pages;
+using Xunit;
+
+namespace TalmeFen.Tests
+{
+    /// <summary>
+    /// The tray as Program joins it: the container Program builds, the tray window it runs.
+    /// One class, so the tests (which share Application.OpenForms) run one at a time.
+    /// </summary>
+    public class TrayTests
+    {
+        private readonly Container container = Program.CreateContainer();
+        private readonly TrayIconView tray;
+        private readonly TrayIconModel model;
+        private readonly IStatusService status;
+
+        public TrayTests()
+        {
+            tray = container.GetInstance<TrayIconView>();
+            model = container.GetInstance<TrayIconModel>();
+            status = container.GetInstance<IStatusService>();
+        }
+
+        private static Control Find(Form form, string name) => form.Controls.Find(name, true).Single();
+
+        [Fact]
+        public async Task PauseStopsPollingAndResumeRestartsIt()
+        {
+            Assert.False(model.IsConnected);
+            Assert.Equal(EvvovelIcon.Warning, model.Icon);
+            Assert.False(model.IsPollingEnabled);
+
+            status.EvvovelSuccessStatus();
+            status.ClinicalSuccessStatus();
+            Assert.True(model.IsConnected);
+            Assert.Equal(EvvovelIcon.Regular, model.Icon);
+            Assert.True(model.IsPollingEnabled);
+
+            foreach (int minutes in new[] { 5, 20, 60 })
+            {
+                await tray.Ctrl.Pause(minutes * 60);
+                Assert.True(model.IsPaused);
+                Assert.False(model.IsPollingEnabled);
+
+                await tray.Ctrl.Resume();
+                Assert.False(model.IsPaused);
+                Assert.True(model.IsPollingEnabled);
+            }
+        }
+
+        [Fact]
+        public void AboutShowsVersionsStatusAndOdsCode()
+        {
+            container.GetInstance<IAgent>().OdsCode = "A81001";
+            tray.Ctrl.ShowAbout();
+            AboutView about = Application.OpenForms.OfType<AboutView>().Single();
+            try
+            {
+                Assert.Equal(typeof(Program).Assembly.GetCustomAttribute<AssemblyFileVersionAttribute>().Version, Find(about, "versionLabel").Text);
+                Assert.Equal(Environment.Version.ToString(), Find(about, "netLabel").Text);
+                Assert.Equal("Unknown", Find(about, "evvovelStatusLabel").Text);
+                Assert.Equal("Not connected", Find(about, "clinicalStatusLabel").Text);
+                Assert.Equal("A81001", Find(about, "odsCodeLabel").Text);
+
+                status.EvvovelSuccessStatus();
+                status.ClinicalFailStatus("Not connected: no clinical system");
+                Assert.Equal("Connected", Find(about, "evvovelStatusLabel").Text);
+                Assert.Equal("Not connected: no clinical system", Find(about, "clinicalStatusLabel").Text);
+            }
+            finally
+            {
+                about.Close();
+            }
+        }
+
+        [Fact]
+        public void LogListsEntriesNewestFirstUpToOneHundred()
+        {
+            IClinicalLoggingService logging = container.GetInstance<IClinicalLoggingService>();
+            tray.Ctrl.ShowLog();
+            ClinicalLogView log = Application.OpenForms.OfType<ClinicalLogView>().Single();
+            try
+            {
+                logging.AddLogEntry("Connected to Northwind servers.");
+                logging.AddLogEntry("Failed to join channel", true);
+                ListBox list = (ListBox)Find(log, "logList");
+                Assert.Equal(2, list.Items.Count);
+                Assert.EndsWith(" Error: Failed to join channel", (string)list.Items[0]);
+                Assert.EndsWith(" Connected to Northwind servers.", (string)list.Items[1]);
+
+                for (int i = 0; i < 100; i++)
+                {
+                    logging.AddLogEntry("entry " + i);
+                }
+                Assert.Equal(100, list.Items.Count);
+                Assert.EndsWith(" entry 99", (string)list.Items[0]);
+            }
+            finally
+            {
+                log.Close();
+            }
+        }
+
+        [Fact]
+        public void SecondInstancePassesQuitToTheFirst()
+        {
+            // The test's own folder holds the program beside its libraries (xunit runs a shadow copy).
+            string exe = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TalmeFen.exe");
+            using (Process first = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\"") { UseShellExecute = false }))
+            {
+                try
+                {
+                    // The first instance takes the single-instance lock at its start.
+                    Assert.False(first.WaitForExit(5000));
+
+                    using (Process second = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" -quit") { UseShellExecute = false }))
+                    {
+                        Assert.True(second.WaitForExit(30000));
+                        Assert.Equal(0, second.ExitCode);
+                    }
+                    Assert.True(first.WaitForExit(30000));
+                }
+                finally
+                {
+                    if (!first.HasExited)
+                    {
+                        first.Kill();
+                    }
+                }
+            }
+        }
+    }
+}
