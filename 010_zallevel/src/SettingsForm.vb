@@ -271,8 +271,10 @@ Friend Class SettingsForm
 	End Sub
 
 	Private Function ContainsValidationError(ctrl As Control) As Boolean
-		If ErrorProvider1.GetError(ctrl) <> String.Empty Then Return True
-		For Each aControl As Control In ctrl.Controls
+		' Mono's ErrorProvider adds an icon window beside each control it is asked about: a TabPage (whose
+		' TabControl takes only pages) is not asked, and the children are walked from a copy.
+		If TypeOf ctrl IsNot TabPage AndAlso ErrorProvider1.GetError(ctrl) <> String.Empty Then Return True
+		For Each aControl As Control In ctrl.Controls.Cast(Of Control).ToArray()
 			If ContainsValidationError(aControl) Then Return True
 		Next
 		Return False
