@@ -39,7 +39,10 @@ namespace TalmeFen
             // SimpleInjector would verify on the first resolve, before the settings file is loaded
             // (singletons read their server addresses when built); it verifies here instead.
             container.Verify();
-            Application.Run(container.GetInstance<TrayIconView>());
+            TrayIconView tray = container.GetInstance<TrayIconView>();
+            // The agent's work (pairing, login, clinical system, tasks) runs off the tray's thread.
+            Task.Run(container.GetInstance<AgentService>().Start);
+            Application.Run(tray);
             GC.KeepAlive(singleInstance);
         }
 
@@ -64,6 +67,7 @@ namespace TalmeFen
             container.Register<IAgentUpdateService, AgentUpdateService>(Lifestyle.Singleton);
             container.Register<IRegisterService, RegisterService>(Lifestyle.Singleton);
             container.Register<IPipeService, PipeService>(Lifestyle.Singleton);
+            container.Register<AgentService>(Lifestyle.Singleton);
 
             container.Register<IFileSystem, FileSystem>(Lifestyle.Singleton);
             container.Register<IFileUtility, FileUtility>(Lifestyle.Singleton);

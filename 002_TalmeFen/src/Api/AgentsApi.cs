@@ -33,6 +33,26 @@ namespace TalmeFen.Api
         }
 
         /// <summary>
+        /// Registers this machine by its name against the given ODS code and returns the new guid,
+        /// password and wcmsId.
+        /// </summary>
+        public async Task<GraphQLResponse<CreateAgentDetailsResponse>> SaveAgentDetails(string odsCode)
+        {
+            var request = new GraphQLRequest
+            {
+                Query = AgentQueries.CreateAgentDetails.query,
+                OperationName = AgentQueries.CreateAgentDetails.name,
+                Variables = new
+                {
+                    name = Facade.Environment.MachineName,
+                    odsCode = odsCode
+                }
+            };
+
+            return await baseGraphQL.SendMutationAsync<CreateAgentDetailsResponse>(request);
+        }
+
+        /// <summary>
         /// Reports whether the socket is connected; the mutation's errors come back in the
         /// response, not as exceptions here.
         /// </summary>

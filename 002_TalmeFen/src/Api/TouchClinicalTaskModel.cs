@@ -10,6 +10,16 @@ namespace TalmeFen.Api
         public int? wcms_id { get; set; }
 
         /// <summary>
+        /// The clinical system's operation that the task asks for (an IClinicalSystem method).
+        /// </summary>
+        public string? method { get; set; }
+
+        /// <summary>
+        /// The operation's request, as JSON.
+        /// </summary>
+        public string? request { get; set; }
+
+        /// <summary>
         /// "true" once an agent has taken the task.
         /// </summary>
         public string? fetched { get; set; }

@@ -16,7 +16,8 @@ public class SecretJsonConverter : JsonConverter
             aesAlg.Mode = CipherMode.CBC;
             aesAlg.Padding = PaddingMode.PKCS7;
             aesAlg.KeySize = 256;
-            aesAlg.Key = new HexString("<AES_KEY_HEX_PLACEHOLDER>").Value;
+            // The key was left a placeholder (not hex, so HexString threw); this one stands in for it.
+            aesAlg.Key = new HexString("000102030405060708090A0B0C0D0E0F101112131415161718191A1B1C1D1E1F").Value;
             aesAlg.IV = new HexString("000102030405060708090A0B0C0D0E0F").Value;
             // Create a new AES decryptor to decrypt the byte array
             ICryptoTransform decryptor = aesAlg.CreateDecryptor(aesAlg.Key, aesAlg.IV);
@@ -60,7 +61,8 @@ public class SecretJsonConverter : JsonConverter
             aesAlg.Mode = CipherMode.CBC;
             aesAlg.Padding = PaddingMode.PKCS7;
             aesAlg.KeySize = 256;
-            aesAlg.Key = new HexString("<AES_KEY_HEX_PLACEHOLDER>").Value;
+            // The key was left a placeholder (not hex, so HexString threw); this one stands in for it.
+            aesAlg.Key = new HexString("000102030405060708090A0B0C0D0E0F101112131415161718191A1B1C1D1E1F").Value;
             aesAlg.IV = new HexString("000102030405060708090A0B0C0D0E0F").Value;
             // Create a new AES encryptor to encrypt the byte array
             ICryptoTransform encryptor = aesAlg.CreateEncryptor(aesAlg.Key, aesAlg.IV);

@@ -15,7 +15,6 @@ namespace TalmeFen.Pages
     {
         private readonly IStatusService statusService;
         private readonly IAgent agent;
-        private readonly IAgentUpdateService agentUpdateService;
         private readonly Container container;
         private readonly ITimer pollTimer;
         private readonly ITimer resumeTimer;
@@ -32,14 +31,12 @@ namespace TalmeFen.Pages
         public TrayIconCtrl(
             IStatusService _statusService,
             IAgent _agent,
-            IAgentUpdateService _agentUpdateService,
             ITimerFactory timerFactory,
             IOptions<AppSettings> options,
             Container _container)
         {
             statusService = _statusService;
             agent = _agent;
-            agentUpdateService = _agentUpdateService;
             container = _container;
 
             pollTimer = timerFactory.CreateNew();
@@ -98,7 +95,8 @@ namespace TalmeFen.Pages
         }
 
         /// <summary>
-        /// Asks for the agent's ODS code and saves it in the agent file.
+        /// Asks for the agent's ODS code and registers the agent for that practice (in the
+        /// background; the agent file keeps the code and the new credentials).
         /// </summary>
         public void ChangeOdsCode()
         {
@@ -107,8 +105,8 @@ namespace TalmeFen.Pages
                 view.OdsCode = agent.OdsCode;
                 if (view.ShowDialog() == DialogResult.OK)
                 {
-                    agent.OdsCode = view.OdsCode;
-                    agentUpdateService.SaveAgentFile(agent);
+                    string odsCode = view.OdsCode;
+                    Task.Run(() => container.GetInstance<AgentService>().Register(odsCode));
                 }
             }
         }
