@@ -24,7 +24,7 @@ namespace SingleInstance
 
         public SingleInstanceService(string name)
         {
-            string key = new string(name.Select(c => Path.GetInvalidFileNameChars().Contains(c) ? '_' : c).ToArray());
+            string key = new string(name.Select(c => char.IsLetterOrDigit(c) || c == '-' ? c : '_').ToArray());
             lockPath = Path.Combine(Path.GetTempPath(), key + ".instance");
             FileStream stream = new FileStream(lockPath, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite | FileShare.Delete);
             try
