@@ -38,7 +38,7 @@ namespace Em_Pacc_WEB
     [ComVisible(true), Guid("0F4E2A63-91C8-4B7D-A5E2-6C3B8D9F1A07"), ClassInterface(ClassInterfaceType.None)]
     public class PatientAccessEMISWeb : IPatientAccessEmisWeb
     {
-        private const string ProductName = "EMIS Web";
+        protected virtual string ProductName => "EMIS Web";
         private static readonly HashSet<string> _logonIds = new HashSet<string>();
         private static readonly HashSet<string> _sessions = new HashSet<string>();
 
