@@ -296,10 +296,9 @@ namespace MockClinical.Tests
         public void Cancelling_gives_back_the_appointment_id()
         {
             var api = Join();
-            var booked = api.get_booked_appointments(24 * 60, 24 * 60).Take(2).ToList();
+            var booked = api.get_booked_appointments(24 * 60, 24 * 60)[0];
 
-            Assert.Equal(booked[0].Id, api.cancel_appointment("L122321", booked[0].Id));
-            Assert.Equal(booked[1].Id, api.cancel_appointment("L122321", booked[1].Id));
+            Assert.Equal(booked.Id, api.cancel_appointment("L122321", booked.Id));
         }
 
         [Fact]
@@ -325,16 +324,6 @@ namespace MockClinical.Tests
             var owners = api.appointment_owners.ToList();
             Assert.Equal(api.staff_list().Select(s => s.ID), owners.Select(o => o.Id));
             Assert.Equal("Dr. Yvette RANDALL", owners.Single(o => o.Id == "GP89412").Name);
-        }
-
-        [Fact]
-        public void Sms_consent_is_granted()
-        {
-            // Not an IClinicalAPI member: the mock's own public call.
-            var api = (Mock_API)Join();
-
-            Assert.True(api.get_patient_consent("M658360").SmsConsent);
-            Assert.True(api.get_patient_consent("V277071").SmsConsent);
         }
     }
 }

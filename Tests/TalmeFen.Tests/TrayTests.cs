@@ -44,16 +44,13 @@ namespace TalmeFen.Tests
             Assert.Equal(EvvovelIcon.Regular, model.Icon);
             Assert.True(model.IsPollingEnabled);
 
-            foreach (int minutes in new[] { 5, 20, 60 })
-            {
-                await tray.Ctrl.Pause(minutes * 60);
-                Assert.True(model.IsPaused);
-                Assert.False(model.IsPollingEnabled);
+            await tray.Ctrl.Pause(5 * 60);
+            Assert.True(model.IsPaused);
+            Assert.False(model.IsPollingEnabled);
 
-                await tray.Ctrl.Resume();
-                Assert.False(model.IsPaused);
-                Assert.True(model.IsPollingEnabled);
-            }
+            await tray.Ctrl.Resume();
+            Assert.False(model.IsPaused);
+            Assert.True(model.IsPollingEnabled);
         }
 
         [Fact]

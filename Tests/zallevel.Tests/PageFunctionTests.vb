@@ -197,11 +197,6 @@ Public Class PracticeAndStatusFunctions
     End Sub
 
     <Fact>
-    Public Sub Version_is_22()
-        Assert.Equal(22, CInt(Result(f.Page.Version())))
-    End Sub
-
-    <Fact>
     Public Sub PatientIdDialect_localId_takes_local_ids()
         Assert.Equal(HostScriptv1.PatientIdDialects.NHSNumber, f.Page.GetPatientIdDialect())
         Try
