@@ -20,18 +20,20 @@ Public Class ConnectionStatesSeenByThePoll
     End Sub
 
     <Fact>
-    Public Sub No_system_chosen_never_connects()
+    Public Sub No_system_chosen_never_connects_and_the_page_expects_none()
         SaveApi(0) ' the dialog's "Not Integrated"
         Dim m As New ClinicalUIInteractionManager(New StaThread(New CancellationTokenSource()))
         Try
-            m.RaiseEvents = True ' as StartupService does
+            Call New StartupService().InitialiseClinicalManager(m, HostScript.GetInstance())
             Thread.Sleep(2500)
             Assert.Equal(ClinicalUIInteractionManager.States.Connecting, m.State)
             Assert.False(m.ClinicalActive)
             Assert.False(m.IsClinicalConnectionExpected())
             Assert.False(m.IsConnectedToClinical().Result)
+            Assert.Equal("NotExpected", CStr(Result(f.Page.GetClinicalConnectionStatus())))
         Finally
             m.RaiseEvents = False
+            HostScript.GetInstance().InitialiseClinicalUIInteractionManager(f.Manager)
             SaveApi(identifiers.Mock)
         End Try
     End Sub

@@ -58,6 +58,8 @@ namespace EvvovelToolbar.Pages
       var localAppData = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Evvovel Desktop Client", "WebView2UserData");
       var environment = await CoreWebView2Environment.CreateAsync(null, localAppData, null);
       await webView.EnsureCoreWebView2Async(environment);
+      // CoreWebView2 raises no change notification, so the binding above sees only its first value, null.
+      ViewModel.WindowBrowser = new CoreWebView2Utility(webView.CoreWebView2);
       ViewModel.IsWebViewReady = true;
       this.Bind(ViewModel, vm => vm.WindowAddress, v => v.webView.Source)
         .DisposeWith(disposableRegistration);

@@ -379,9 +379,13 @@ namespace EvvovelToolbar.Pages
                         SetNoConnectionMessage();
                     }, null);
                 };
-                // This is not marshalled here, so the ClinicalConnected setter performs the
-                // UI-thread hop itself.
-                clinicalManager.StateChanged += (s, e) => OnClinicalStateChange(e.NewState);
+                clinicalManager.StateChanged += (s, e) =>
+                {
+                    syncContext.Send(st =>
+                    {
+                        OnClinicalStateChange(e.NewState);
+                    }, null);
+                };
             }
 
             SetInitialMessageBoxState();

@@ -6,7 +6,7 @@ namespace calvovio.library.ClinicalAPI
     /// </summary>
     public enum identifiers
     {
-        None = -1,
+        None = 0,
         alternative = -2,
         askMidge = -3,
         Vision = 10,
