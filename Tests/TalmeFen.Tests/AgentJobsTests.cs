@@ -34,7 +34,7 @@ namespace TalmeFen.Tests
     /// </summary>
     public class EvvovelServerFixture : IDisposable
     {
-        private readonly Process server;
+        private Process server;
         public int Port { get; }
         public HttpClient Http { get; } = new HttpClient();
 
@@ -44,7 +44,15 @@ namespace TalmeFen.Tests
             listener.Start();
             Port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
+            Start();
+            Http.BaseAddress = new Uri($"http://127.0.0.1:{Port}");
+        }
 
+        /// <summary>
+        /// Starts the server on the fixture's port (again, after Dispose), with no data.
+        /// </summary>
+        public void Start()
+        {
             string dir = AppDomain.CurrentDomain.BaseDirectory;
             while (!File.Exists(Path.Combine(dir, "stubs/EvvovelServer/server.js")))
             {
@@ -55,7 +63,6 @@ namespace TalmeFen.Tests
                 WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true
             });
             server.StandardOutput.ReadLine();
-            Http.BaseAddress = new Uri($"http://127.0.0.1:{Port}");
         }
 
         public async Task<JToken> Send(HttpMethod method, string path, object body = null)
@@ -69,9 +76,23 @@ namespace TalmeFen.Tests
             return JToken.Parse(await response.Content.ReadAsStringAsync());
         }
 
+        /// <summary>
+        /// Credentials an agent of the practice was given earlier (the registration mutation).
+        /// </summary>
+        public async Task<JToken> Register(string name, string odsCode)
+        {
+            JToken result = await Send(HttpMethod.Post, "/graphql", new
+            {
+                query = "mutation createAgentDetails($name: String!, $odsCode: String!) { createAgentDetails(name: $name, odsCode: $odsCode) { guid password wcmsId } }",
+                variables = new { name, odsCode }
+            });
+            return result["data"]["createAgentDetails"];
+        }
+
         public void Dispose()
         {
             server.Kill();
+            server.WaitForExit();
             server.Dispose();
         }
     }
@@ -114,19 +135,6 @@ namespace TalmeFen.Tests
             server.Send(HttpMethod.Put, "/test/sites/" + odsCode, new { clinicalSystem = 90, agentSettings });
 
         /// <summary>
-        /// Credentials an agent of the practice was given earlier (the registration mutation).
-        /// </summary>
-        private async Task<JToken> Register(string name)
-        {
-            JToken result = await server.Send(HttpMethod.Post, "/graphql", new
-            {
-                query = "mutation createAgentDetails($name: String!, $odsCode: String!) { createAgentDetails(name: $name, odsCode: $odsCode) { guid password wcmsId } }",
-                variables = new { name, odsCode }
-            });
-            return result["data"]["createAgentDetails"];
-        }
-
-        /// <summary>
         /// What Program.Main does, with the server's address, a 1 s task poll and an agent file of
         /// the test's own.
         /// </summary>
@@ -157,7 +165,7 @@ namespace TalmeFen.Tests
         private async Task<JToken> StartConnectedAgent()
         {
             await SetPractice();
-            JToken credentials = await Register("surgery-pc");
+            JToken credentials = await server.Register("surgery-pc", odsCode);
             StartAgent(credentials);
             await Until(() => Tray.IsConnected);
             return credentials;
@@ -165,7 +173,7 @@ namespace TalmeFen.Tests
 
         private static Task Until(Func<bool> done, [CallerLineNumber] int line = 0) => Until(() => Task.FromResult(done()), line);
 
-        private static async Task Until(Func<Task<bool>> done, [CallerLineNumber] int line = 0)
+        internal static async Task Until(Func<Task<bool>> done, [CallerLineNumber] int line = 0)
         {
             for (var watch = Stopwatch.StartNew(); !await done(); await Task.Delay(100))
             {
@@ -202,8 +210,12 @@ namespace TalmeFen.Tests
         [Fact]
         public async Task PairingSavesTheCredentialsAndLogsIn()
         {
-            await SetPractice();
+            // The agent starts while the server is down: it asks for a pairing code once the server is up.
+            server.Dispose();
             StartAgent();
+            await Task.Delay(2000);
+            server.Start();
+            await SetPractice();
             await Until(() => Agent.PairingCode != null);
             Assert.Equal(EvvovelIcon.Warning, Tray.Icon);
 
@@ -216,6 +228,7 @@ namespace TalmeFen.Tests
             Assert.Equal((int)paired["wcmsId"], (int)file["WcmsId"]);
             Assert.Equal(ClinicalSystemId.mock, Agent.AgentSettings.ClinicalSystem);
             Assert.Equal(ClinicalSystemId.mock, Service.ClinicalSystem.ApiId);
+            Assert.True((bool)(await RunTask("StaffList"))["Success"]);
         }
 
         [Fact]
@@ -252,7 +265,7 @@ namespace TalmeFen.Tests
         {
             await SetPractice();
             bool failed = false;
-            StartAgent(await Register("surgery-pc"), "wrong password");
+            StartAgent(await server.Register("surgery-pc", odsCode), "wrong password");
             container.GetInstance<IStatusService>().EvvovelFail += (s, e) => failed = true;
 
             await Until(() => failed);
@@ -329,13 +342,17 @@ namespace TalmeFen.Tests
         public async Task ErrorsOfTheAgentGoToTheClientLogs()
         {
             JToken credentials = await StartConnectedAgent();
-            string id = (string)(await server.Send(HttpMethod.Post, "/test/tasks", new { odsCode, method = "NoSuchOperation" }))["id"];
+            // Connect is a member of the clinical system but not one of its operations.
+            string id = (string)(await server.Send(HttpMethod.Post, "/test/tasks", new { odsCode, method = "Connect" }))["id"];
 
             JToken log = null;
             await Until(async () => (log = (await State())["clientLogs"].FirstOrDefault(l => (string)l["agent"] == (string)credentials["guid"])) != null);
             Assert.Equal("AGENT_ERROR", (string)log["type"]);
             Assert.Contains($"Failed running task {id}", (string)log["error"]);
-            Assert.Contains("Unknown task method NoSuchOperation", (string)log["error"]);
+            Assert.Contains("Unknown task method Connect", (string)log["error"]);
+            JToken answer = await Answered(id);
+            Assert.False((bool)answer["Success"]);
+            Assert.Equal("Unknown task method Connect", (string)answer["ErrorMessage"]);
         }
 
         [Fact]

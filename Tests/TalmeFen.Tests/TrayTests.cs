@@ -1,9 +1,13 @@
 using System;
 using System.Diagnostics;
+using System.IO;
 using System.Linq;
+using System.Net.Http;
 using System.Reflection;
 using System.Threading.Tasks;
 using System.Windows.Forms;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using SimpleInjector;
 using TalmeFen.Config;
 using TalmeFen.Pages;
@@ -24,6 +28,8 @@ namespace TalmeFen.Tests
 
         public TrayTests()
         {
+            // As in AgentJobsTests: awaits must not wait for the tray window's message loop.
+            WindowsFormsSynchronizationContext.AutoInstall = false;
             tray = container.GetInstance<TrayIconView>();
             model = container.GetInstance<TrayIconModel>();
             status = container.GetInstance<IStatusService>();
@@ -107,30 +113,51 @@ namespace TalmeFen.Tests
         }
 
         [Fact]
-        public void SecondInstancePassesQuitToTheFirst()
+        public async Task SecondInstancePassesQuitToTheFirst()
         {
+            // The first instance logs in to the server stand-in: the settings file points it there,
+            // and its agent file holds an agent's credentials.
+            using var server = new EvvovelServerFixture();
+            string url = "127.0.0.1:" + server.Port;
+            string settings = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "MineFen/TalmeFen/appsettings.json");
+            string saved = File.Exists(settings) ? File.ReadAllText(settings) : null;
+            string agentFile = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".json");
+            Directory.CreateDirectory(Path.GetDirectoryName(settings));
             // The test's own folder holds the program beside its libraries (xunit runs a shadow copy).
-            string exe = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TalmeFen.exe");
-            using (Process first = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\"") { UseShellExecute = false }))
+            string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TalmeFen.exe");
+            Process first = null;
+            try
             {
-                try
-                {
-                    // The first instance takes the single-instance lock at its start.
-                    Assert.False(first.WaitForExit(5000));
+                File.WriteAllText(settings, JsonConvert.SerializeObject(new { ApiBaseUrl = url, LegacyBaseUrl = url, EchoBaseUrl = url, PathToAgentFile = agentFile }));
+                await server.Send(HttpMethod.Put, "/test/sites/A81001", new { clinicalSystem = 90 });
+                JToken credentials = await server.Register("surgery-pc", "A81001");
+                File.WriteAllText(agentFile, JsonConvert.SerializeObject(new AgentModel { AgentGuid = (string)credentials["guid"], AgentPassword = (string)credentials["password"], WcmsId = (int)credentials["wcmsId"] }));
 
-                    using (Process second = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" -quit") { UseShellExecute = false }))
-                    {
-                        Assert.True(second.WaitForExit(30000));
-                        Assert.Equal(0, second.ExitCode);
-                    }
-                    Assert.True(first.WaitForExit(30000));
-                }
-                finally
+                first = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\"") { UseShellExecute = false });
+                // Logged in, with its clinical system connected.
+                await AgentJobsTests.Until(async () => (string)(await server.Send(HttpMethod.Get, "/test/state")).SelectToken("agents[0].connectionStatus.status") == "connected");
+
+                using (Process second = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" -quit") { UseShellExecute = false }))
                 {
-                    if (!first.HasExited)
-                    {
-                        first.Kill();
-                    }
+                    Assert.True(second.WaitForExit(30000));
+                    Assert.Equal(0, second.ExitCode);
+                }
+                Assert.True(first.WaitForExit(30000));
+            }
+            finally
+            {
+                if (first != null && !first.HasExited)
+                {
+                    first.Kill();
+                }
+                File.Delete(agentFile);
+                if (saved == null)
+                {
+                    File.Delete(settings);
+                }
+                else
+                {
+                    File.WriteAllText(settings, saved);
                 }
             }
         }

@@ -5,6 +5,7 @@ using Newtonsoft.Json;
 using SimpleInjector;
 using TalmeFen.Api;
 using TalmeFen.Clinical;
+using TalmeFen.Clinical.Models;
 using TalmeFen.Config;
 using TalmeFen.Exceptions;
 using TalmeFen.Pages;
@@ -40,6 +41,10 @@ namespace TalmeFen.Services
         private ITouchClinicalTasksChannel tasksChannel;
         private IAgentPairingChannel pairingChannel;
 
+        // 1 while a start runs and once one has succeeded; a failed start runs again when the
+        // socket connects to the server.
+        private int started;
+
         public IClinicalSystem ClinicalSystem { get; private set; }
 
         public AgentService(
@@ -53,6 +58,7 @@ namespace TalmeFen.Services
             IGraphQLClientUtility _graphQLClient,
             TrayIconModel _trayModel,
             TrayIconCtrl trayCtrl,
+            ISocketIOUtility socketIO,
             Container _container)
         {
             agent = _agent;
@@ -71,6 +77,7 @@ namespace TalmeFen.Services
                 await agentsApi.UpdateLastSeen(statusService.EvvovelConnected);
                 await PollTasks();
             });
+            socketIO.OnConnected += (s, e) => _ = Begin();
         }
 
         /// <summary>
@@ -79,8 +86,21 @@ namespace TalmeFen.Services
         public Task Start()
         {
             _ = pipeService.Start();
-            return Try("starting", () => string.IsNullOrEmpty(agent.AgentGuid) ? Pair() : Login());
+            return Begin();
         }
+
+        private Task Begin() => Interlocked.Exchange(ref started, 1) == 1 ? Task.CompletedTask : Try("starting", async () =>
+        {
+            try
+            {
+                await (string.IsNullOrEmpty(agent.AgentGuid) ? Pair() : Login());
+            }
+            catch
+            {
+                started = 0;
+                throw;
+            }
+        });
 
         /// <summary>
         /// The tray's Change ODS code: registers this machine as an agent of that practice and logs
@@ -218,7 +238,8 @@ namespace TalmeFen.Services
 
         /// <summary>
         /// Claims the task (another agent may have it: then it is left), runs its method with its
-        /// request on the clinical system, and sends back the clinical system's response.
+        /// request on the clinical system, and sends back the clinical system's response, or the
+        /// failure as a refusal.
         /// </summary>
         private async Task RunTask(TouchClinicalTaskModel task)
         {
@@ -228,12 +249,23 @@ namespace TalmeFen.Services
                 return;
             }
 
-            MethodInfo method = typeof(IClinicalSystem).GetMethod(task.method ?? "") ?? throw new AgentException("Unknown task method " + task.method);
-            object[] args = method.GetParameters().Select(p => JsonConvert.DeserializeObject(task.request ?? "{}", p.ParameterType)).ToArray();
-            Task call = (Task)method.Invoke(ClinicalSystem, args);
-            await call;
-            object result = call.GetType().GetProperty("Result").GetValue(call);
-            await tasksApi.Put(new TouchClinicalTaskResponseModel { response = JsonConvert.SerializeObject(result) }, task.id);
+            Task Answer(object response) => tasksApi.Put(new TouchClinicalTaskResponseModel { response = JsonConvert.SerializeObject(response) }, task.id);
+            try
+            {
+                // Only the clinical operations, which give a clinical response, are tasks.
+                MethodInfo method = typeof(IClinicalSystem).GetMethods()
+                    .SingleOrDefault(m => m.Name == task.method && typeof(AbstractClinicalResponse).IsAssignableFrom(m.ReturnType.GenericTypeArguments.FirstOrDefault()))
+                    ?? throw new AgentException("Unknown task method " + task.method);
+                object[] args = method.GetParameters().Select(p => JsonConvert.DeserializeObject(task.request ?? "{}", p.ParameterType)).ToArray();
+                Task call = (Task)method.Invoke(ClinicalSystem, args);
+                await call;
+                await Answer(call.GetType().GetProperty("Result").GetValue(call));
+            }
+            catch (Exception ex)
+            {
+                await Answer(new { Success = false, ErrorMessage = ex.Message });
+                throw;
+            }
         }
 
         private static T Checked<T>(GraphQLResponse<T> response)
