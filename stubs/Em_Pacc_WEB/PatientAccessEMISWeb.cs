@@ -108,7 +108,7 @@ namespace Em_Pacc_WEB
 
         public object GetCurrentPatientID(string sessionId, out int patientId, out object error, out object outcome)
         {
-            patientId=0;
+            patientId = 0;
             return Answer(sessionId, out error, out outcome);
         }
 
