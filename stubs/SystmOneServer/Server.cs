@@ -4,8 +4,10 @@
 // It listens on 127.0.0.1:<port> (first argument) and answers PatientSearch, GetPatientRecord, GetCurrentActivity,
 // IsPatientRetrieved, GetOrganisationMetaData, GetDiary, GetAppointmentSlots, UpdatePatientRecord and GetDocument
 // from its own small practice (two sites, three staff, three patients, today's appointment slots). Bookings,
-// status changes, filed events and documents, the open record and the device ids it issues are kept in memory
-// while it runs. While listening it writes its port to %TEMP%/SystmOneServer.port, the sign that "SystmOne is running".
+// status changes, filed events and documents and the open record are kept in memory while it runs; the device ids it
+// issues are kept in %TEMP%/SystmOneServer.devices too, so that they stay known when it starts again, as SystmOne keeps
+// a device it has registered. While listening it writes its port to %TEMP%/SystmOneServer.port, the sign that
+// "SystmOne is running".
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -22,6 +24,7 @@ namespace SystmOneServer
     public class Server : IDisposable
     {
         public static readonly string PortFile = Path.Combine(Path.GetTempPath(), "SystmOneServer.port");
+        public static readonly string DevicesFile = Path.Combine(Path.GetTempPath(), "SystmOneServer.devices");
 
         public static void Main(string[] args)
         {
@@ -98,6 +101,8 @@ namespace SystmOneServer
                 _appointments.Add(new Appointment { Uid = NewUid("A"), Patient = b.GetAttribute("NHSNumber"), Status = b.HasAttribute("Status") ? b.GetAttribute("Status") : "Booked",
                     Slot = _slots.First(s => Text(s.Clinic, "UserName") == b.GetAttribute("UserName") && s.Start.TimeOfDay == TimeSpan.Parse(b.GetAttribute("Time"))) });
 
+            if (File.Exists(DevicesFile))
+                _devices.UnionWith(File.ReadAllLines(DevicesFile));
             _port = port;
             _listener = new TcpListener(IPAddress.Loopback, port);
             _listener.Start();
@@ -167,7 +172,10 @@ namespace SystmOneServer
             {
                 string device = Text(r, "DeviceID");
                 if (string.IsNullOrEmpty(device))
-                    _devices.Add(device = NewUid("DEVICE-"));
+                {
+                    while (!_devices.Add(device = NewUid("DEVICE-"))) { }    // one issued before a restart stays another's
+                    File.AppendAllText(DevicesFile, device + Environment.NewLine);
+                }
                 Add(root, "DeviceID", device);
                 Add(root, "RequestUID", Text(r, "RequestUID"));
                 Add(root, "Function", Text(r, "Function"));
