@@ -29,9 +29,7 @@ namespace TalmeFen
             // A second instance hands its arguments to the first and exits here.
             SingleInstanceService singleInstance = SingleInstanceSetup.Init(args);
 
-            // Disposed, with the tray and its icon, when Main ends after Application.Run: left to the
-            // finalizer, the icon's removal spins on Mono once the message loop is gone.
-            using Container container = CreateContainer();
+            Container container = CreateContainer();
             LoadConfig.Init(container, Application.ExecutablePath);
             SquirrelManager.Init(container).GetAwaiter().GetResult();
             ManageManifest.Init(container.GetInstance<IEnvironmentUtility>(), container.GetInstance<IFileUtility>());

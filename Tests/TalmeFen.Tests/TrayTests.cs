@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Net.Http;
 using System.Reflection;
+using System.Threading;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using Newtonsoft.Json;
@@ -110,6 +111,29 @@ namespace TalmeFen.Tests
             {
                 log.Close();
             }
+        }
+
+        [Fact]
+        public void QuitFromAnotherThreadHidesTheIconAndEndsTheTray()
+        {
+            // As Program runs it: the tray in Application.Run on its own thread, and -quit's handler
+            // calling Application.Exit on the single-instance listener's thread.
+            TrayIconView running = null;
+            var ui = new Thread(() =>
+            {
+                running = Program.CreateContainer().GetInstance<TrayIconView>();
+                Application.Run(running);
+            });
+            ui.SetApartmentState(ApartmentState.STA);
+            ui.Start();
+            Assert.True(SpinWait.SpinUntil(() => running != null && running.IsHandleCreated, 30000));
+            running.Invoke(new Action(() => { }));
+
+            Application.Exit();
+
+            Assert.True(ui.Join(30000));
+            NotifyIcon icon = (NotifyIcon)typeof(TrayIconView).GetField("notifyIcon", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(running);
+            Assert.False(icon.Visible);
         }
 
         [Fact]

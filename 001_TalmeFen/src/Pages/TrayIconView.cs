@@ -42,6 +42,9 @@ namespace TalmeFen.Pages
             // The tray icon is hidden before closing so that it does not linger in the tray after
             // the form is gone.
             quitMenuItem.Click += (object sender, EventArgs e) => { notifyIcon.Visible = false; Close(); };
+            // Asked to close from another thread (Application.Exit on -quit), the tray quits as its
+            // Quit item does, on its own thread, where the icon can be hidden.
+            FormClosing += (object sender, FormClosingEventArgs e) => { if (InvokeRequired) { e.Cancel = true; BeginInvoke((Action)quitMenuItem.PerformClick); } };
             logMenuItem.Click += (object sender, EventArgs e) => { Ctrl.ShowLog(); };
         }
 
