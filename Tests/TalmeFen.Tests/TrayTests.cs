@@ -119,15 +119,16 @@ namespace TalmeFen.Tests
             // As Program runs it: the tray in Application.Run on its own thread, and -quit's handler
             // calling Application.Exit on the single-instance listener's thread.
             TrayIconView running = null;
+            var loaded = new ManualResetEventSlim();
             var ui = new Thread(() =>
             {
                 running = Program.CreateContainer().GetInstance<TrayIconView>();
+                running.Load += (s, e) => loaded.Set();
                 Application.Run(running);
             });
             ui.SetApartmentState(ApartmentState.STA);
             ui.Start();
-            Assert.True(SpinWait.SpinUntil(() => running != null && running.IsHandleCreated, 30000));
-            running.Invoke(new Action(() => { }));
+            Assert.True(loaded.Wait(30000));
 
             Application.Exit();
 
