@@ -55,9 +55,12 @@ Public Class CertificateHelper
         Dim store As X509Store = New X509Store(StoreLocation.LocalMachine)
         ' ReadWrite on the machine store needs administrator rights.
         store.Open(OpenFlags.ReadWrite)
-        Dim certificate = New X509Certificate2(sourceFileName, Password)
-        store.Add(certificate)
-        store.Close()
+        Try
+            Dim certificate = New X509Certificate2(sourceFileName, Password, X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.PersistKeySet)
+            store.Add(certificate)
+        Finally
+            store.Close()
+        End Try
     End Sub
 
     Public Shared Function RemoveFromStore(thumbprintToFind As String) As Boolean
