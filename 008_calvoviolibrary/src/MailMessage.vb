@@ -98,7 +98,7 @@ Namespace calvovio.library
             With writer
                 .WriteStartElement(elementName)
                 If address IsNot Nothing Then
-                    .WriteElementString("user", address.User)
+                    .WriteElementString("user", address.DisplayName)
                     .WriteElementString("address", LCase(address.Address))
                 End If
                 .WriteEndElement()
@@ -442,7 +442,7 @@ Namespace calvovio.library
 
             ' Subject stays Nothing when the data element is absent.
             res._msgEx.Subject = IfNodeIsNull(mailNode.SelectSingleNode("header/subject/data"))
-            If mailNode.SelectSingleNode("header/subject/encoding") IsNot Nothing Then
+            If Not String.IsNullOrEmpty(CStr(IfNodeIsNull(mailNode.SelectSingleNode("header/subject/encoding")))) Then
                 Try
                     res._msgEx.SubjectEncoding = System.Text.Encoding.GetEncoding(mailNode.SelectSingleNode("header/subject/encoding").InnerText)
                 Catch ex As ArgumentException
@@ -475,8 +475,8 @@ Namespace calvovio.library
             ' raw header values and are not parsed.
             If mailNode.SelectSingleNode("header/mime_version") IsNot Nothing Then res._msgEx.Headers.Item("mime-version") = mailNode.SelectSingleNode("header/mime_version").InnerText
             Try
-                ' reply_to is optional, but an element without an address is rejected.
-                res._msgEx.ReplyTo = XMLToMailAddress(mailNode.SelectSingleNode("header/reply_to"))
+                ' reply_to is optional, and an element without an address is read as no address.
+                res._msgEx.ReplyTo = XMLToMailAddress(mailNode.SelectSingleNode("header/reply_to[address]"))
             Catch ex As FormatException
                 Throw New FormatException("Invalid header/reply_to element", ex)
             End Try
@@ -490,10 +490,12 @@ Namespace calvovio.library
             If mailNode.SelectSingleNode("content/description") IsNot Nothing Then res._msgEx.Headers.Item("content-description") = mailNode.SelectSingleNode("content/description").InnerText
             If mailNode.SelectSingleNode("content/type") IsNot Nothing Then res._msgEx.Headers.Item("content-type") = mailNode.SelectSingleNode("content/type").InnerText
 
-            ' Only an absent encoding element selects UTF-7; a name that is present but unknown is
-            ' an error.
+            ' An absent encoding element selects UTF-7 and an empty one selects UTF-16; a name that
+            ' is present but unknown is an error.
             If mailNode.SelectSingleNode("content/body/encoding") Is Nothing Then
                 res._msgEx.BodyEncoding = System.Text.Encoding.UTF7
+            ElseIf mailNode.SelectSingleNode("content/body/encoding").InnerText = "" Then
+                res._msgEx.BodyEncoding = System.Text.Encoding.Unicode
             Else
                 Try
                     res._msgEx.BodyEncoding = System.Text.Encoding.GetEncoding(mailNode.SelectSingleNode("content/body/encoding").InnerText)
@@ -501,6 +503,8 @@ Namespace calvovio.library
                     Throw New FormatException("content/body/encoding is invalid", ex)
                 End Try
             End If
+
+            res._msgEx.IsBodyHtml = (CStr(IfNodeIsNull(mailNode.SelectSingleNode("content/body/type"), "")) = "text/html")
 
             Dim msgBody As String = IfNodeIsNull(mailNode.SelectSingleNode("content/body/base64"))
             ' A missing or empty base64 element leaves the body unset.
