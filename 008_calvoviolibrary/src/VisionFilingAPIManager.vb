@@ -2,7 +2,7 @@ Namespace calvovio.library
 
     Public Class VisionFilingAPIManager
 
-        Private Shared _instance As VisionFilingAPIManager
+        Private Shared _instance As New VisionFilingAPIManager()
         Const RecycleEvery As Integer = 100
         Dim _objVFiling As Object
         Dim _usageCounter As Integer = 0
