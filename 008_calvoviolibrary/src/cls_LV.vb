@@ -83,7 +83,7 @@ Partial Public Class cls_LV
         LV_Result.Append("<" & ss)
         checkValue = False
         For i = 0 To tNode.ChildNodes.Item(Idx).Attributes.Count - 1
-          LV_Result.Append(" " & tNode.ChildNodes.Item(Idx).Attributes.Item(i).Name & "=""" & tNode.ChildNodes.Item(Idx).Attributes.Item(i).Value.Replace("<", "&lt;").Replace(">", "&gt;") & """")
+          LV_Result.Append(" " & tNode.ChildNodes.Item(Idx).Attributes.Item(i).Name & "=""" & tNode.ChildNodes.Item(Idx).Attributes.Item(i).Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;") & """")
           ' Only the presence of a check attribute counts, never its value. When it is set, every
           ' handler returns "yes" without touching the back end, and an unknown element name
           ' yields "no" instead of an error. This gives callers a way to probe which requests are
@@ -662,7 +662,7 @@ Partial Public Class cls_LV
          If sepCharNode IsNot Nothing Then codeSeparator = sepCharNode.InnerText
          ' CChar keeps only the first character of sep_char, so sep_char=";," splits on ";" alone.
          codes = codesNode.InnerText.Split(CChar(codeSeparator))
-         If codes.Length = 0 Then Return XML_Error("patient_coded_data", "Invalid codes attribute", "Cannot be empty")
+         If codes.Length = 0 OrElse String.IsNullOrEmpty(codesNode.InnerText) Then Return XML_Error("patient_coded_data", "Invalid codes attribute", "Cannot be empty")
       End If
 
       Try
@@ -915,10 +915,11 @@ Partial Public Class cls_LV
                   Dim slotList As XmlNodeList
                   errorResult = API_GetSlotsForSession(intCache, sessionId.InnerText, slotList)
                   If Not String.IsNullOrEmpty(errorResult) Then Return errorResult
+                  If slotList Is Nothing Then Continue For
                   For Each slot As XmlNode In slotList
                      Dim slotStartTime As XmlNode = slot.SelectSingleNode("StartTime")
                      Dim slotDateTime As DateTime
-                     If String.IsNullOrEmpty(slotStartTime.InnerText) Then
+                     If slotStartTime Is Nothing OrElse String.IsNullOrEmpty(slotStartTime.InnerText) Then
                         ' If the slot start time is empty, use the session start date/time (what't the point of a zero-length slot?)
                         slotDateTime = dateAndStartTime
                      Else
@@ -1083,6 +1084,7 @@ Partial Public Class cls_LV
       Dim configurationErrorResult As String = API_GetAppointmentConfiguration(intCache, Date.Today, Date.Today, configurationNodes)
       If Not String.IsNullOrEmpty(configurationErrorResult) Then Return configurationErrorResult
       ' Returns the inner XML of the first configuration node, or Nothing when there are none.
+      If configurationNodes Is Nothing Then Return Nothing
       For Each someNode As XmlNode In configurationNodes
          Return someNode.InnerXml
       Next
