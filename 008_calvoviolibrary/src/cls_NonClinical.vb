@@ -195,7 +195,7 @@ Public Class cls_NonClinical
             Throw New InvalidAttributeException("port", strError)
         End If
         If port = 0 Then
-            If ssl Then port = 465 Else port = 25
+            If ssl Then port = 587 Else port = 25
         End If
         Dim username As String
         strError = ParseStringAttribute(oNode.Attributes.GetNamedItem("username"), True, username)
@@ -330,6 +330,7 @@ Public Class cls_NonClinical
 
             Dim mailNode As XmlNode = oNode.SelectSingleNode("mail")
             If mailNode Is Nothing Then
+                client.Dispose()
                 Return XML_Error("mail_send", "mail element missing")
             End If
 
@@ -346,6 +347,8 @@ Public Class cls_NonClinical
                 End Using
             Catch ex As Exception
                 Return XML_Error("mail_send", ex)
+            Finally
+                client.Dispose()
             End Try
 
             Return "<result>OK</result>"
