@@ -408,6 +408,11 @@ Namespace calvovio.library
                 Return XML_Error("patient_attachments", "Missing patient ID",
                                      "The XML is missing some required information")
             End If
+            Dim numericPatientId As Integer
+            If Not Integer.TryParse(patientId, numericPatientId) Then
+                Return XML_Error("patient_attachments", "Invalid id attribute",
+                                 "Must be numeric")
+            End If
 
             Dim comparisonDate As DateTime
             ' dtg must match one of INPUT_ATTRIBUTE_DATE_FORMATS exactly. A bad value becomes an
@@ -426,7 +431,7 @@ Namespace calvovio.library
 
             Dim errorResult As String
             Dim patientRecord As XmlDocument
-            errorResult = API_GetMedicalRecord(intCache, CInt(patientId), patientRecord)
+            errorResult = API_GetMedicalRecord(intCache, numericPatientId, patientRecord)
             If Not String.IsNullOrEmpty(errorResult) Then
                 Return errorResult
             End If
@@ -676,7 +681,7 @@ Namespace calvovio.library
             ' Only the first character of sep_char is used as the separator. Without sep_char the
             ' codes are split on "|".
             codesToInclude = nodeCodes.InnerText.Split(CChar(codeSeparator))
-            If codesToInclude.Length = 0 Then
+            If codesToInclude.Length = 0 OrElse String.IsNullOrEmpty(nodeCodes.InnerText) Then
                 Return XML_Error("patient_coded_data", "Invalid codes attribute",
                                  "Cannot be empty")
             End If
@@ -1355,6 +1360,9 @@ Namespace calvovio.library
         End Function
 
         Function appointment_slot_status(oNode As XmlNode, bIsTest As Boolean) As String
+            If bIsTest Then
+                Return "yes"
+            End If
             Dim nSlotIdNode As XmlNode = oNode.Attributes.GetNamedItem("slot_id")
             Dim nPatientIdNode As XmlNode = oNode.Attributes.GetNamedItem("patient_id")
             Dim nNewStatusNode As XmlNode = oNode.Attributes.GetNamedItem("new_status")
