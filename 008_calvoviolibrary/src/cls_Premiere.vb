@@ -77,10 +77,11 @@ Public Class cls_Premiere
             For intNode = 0 To xtranNodes.ChildNodes.Count - 1
                 strThisFunction = LCase(xtranNodes.ChildNodes.Item(intNode).Name)
                 If strThisFunction <> "#comment" And strThisFunction <> "#text" Then
+                    bCheckOnly = False
                     strResult.Append("<" & strThisFunction)
 
                     For intAttr = 0 To xtranNodes.ChildNodes.Item(intNode).Attributes.Count - 1
-                        strResult.Append(" " & xtranNodes.ChildNodes.Item(intNode).Attributes.Item(intAttr).Name & "=""" & xtranNodes.ChildNodes.Item(intNode).Attributes.Item(intAttr).Value.Replace("<", "&lt;").Replace(">", "&gt;") & """")
+                        strResult.Append(" " & xtranNodes.ChildNodes.Item(intNode).Attributes.Item(intAttr).Name & "=""" & xtranNodes.ChildNodes.Item(intNode).Attributes.Item(intAttr).Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;") & """")
                         If xtranNodes.ChildNodes.Item(intNode).Attributes.Item(intAttr).Name = "check" Then bCheckOnly = True
                     Next
                     strResult.Append(">")
@@ -197,7 +198,7 @@ Public Class cls_Premiere
 
         Using command = NewCommand("SELECT * FROM MEDIAID")
             Using reader = command.ExecuteReader()
-                If Not reader.Read() Then Return XML_Error("DocumentStorageRootPath", "Record not found in MEDIAID", "Attachment not found")
+                If Not reader.Read() Then Throw New Exception("Record not found in MEDIAID")
 
                 Dim result As String = String.Empty
                 If Not Convert.IsDBNull(reader("UD_STR1")) Then
@@ -624,7 +625,7 @@ Public Class cls_Premiere
                             .WriteElementString("surname", CleanText(IfNull(reader("SURNAME"), Nothing)))
                             .WriteElementString("sex", CStr(IfNull(reader("SEX"), "U")))
                             .WriteElementString("mnemonic", CleanText(IfNull(reader("LOGIN"), Nothing)))
-                            .WriteElementString("consult", IIf(IsAConsultant(CStr(reader("USERFUNCTION"))), "yes", "no"))
+                            .WriteElementString("consult", IIf(IsAConsultant(CStr(IfNull(reader("USERFUNCTION"), Nothing))), "yes", "no"))
                             .WriteElementString("active", IIf(InterbaseCharToBoolean(reader("USERSTATUS")), "yes", "no"))
                             .WriteElementString("category", CleanText(IfNull(reader("USERFUNCTION"), Nothing)))
                             .WriteEndElement()
@@ -1589,7 +1590,7 @@ Public Class cls_Premiere
         If oNodeSep IsNot Nothing Then sepChar = oNodeSep.InnerText
 
         Dim codes As String() = oNodeCodes.InnerText.Split(sepChar)
-        If codes.Length = 0 Then
+        If codes.Length = 0 OrElse String.IsNullOrEmpty(oNodeCodes.InnerText) Then
             Return XML_Error("patient_coded_data", "Invalid codes attribute", "Cannot be empty")
         End If
 
@@ -1842,7 +1843,7 @@ Public Class cls_Premiere
         End Using
         writer.Close()
         If Log_Host Then _logger.WriteFile(results.ToString(), strgQuery.Replace(" ", "_").Replace("*", "") & ".xml")
-        Return ""
+        Return results.ToString()
     End Function
 
 #End Region
@@ -2008,7 +2009,7 @@ Public Class cls_Premiere
         Private _dateIssued As Date
 
         Public Overrides Function ToString() As String
-            Return String.Format("{0:yyyyMMdd}|{1}|{2}", DateWritten, VisitId, ObservationId, _dateIssued)
+            Return String.Format("{0:yyyyMMdd}|{1}|{2}|{3:yyyyMMdd}", DateWritten, VisitId, ObservationId, _dateIssued)
         End Function
 
         Public Property DateIssued As Date
@@ -2299,7 +2300,8 @@ Public Class cls_Premiere
                                              "surgery_attendees",
                                              dtStart.ToString("yyyyMMddHHmm"),
                                              dtEnd.ToString("yyyyMMddHHmm"),
-                                             siteId
+                                             siteId,
+                                             status.ToString
                                              })
         Dim cacheResult As String = Cache_Check_XML(API_Premiere, cacheKey, intCache)
         If cacheResult <> String.Empty Then Return cacheResult
