@@ -96,7 +96,7 @@ Public Class cls_Synergy_FB
                     res.Append("<" & strNodeName)
                     For j = 0 To curNode.ChildNodes.Item(intCounter).Attributes.Count - 1 'Write attributes
                         res.Append(" " & curNode.ChildNodes.Item(intCounter).Attributes.Item(j).Name & _
-                        "=""" & curNode.ChildNodes.Item(intCounter).Attributes.Item(j).Value.Replace("<", "&lt;").Replace(">", "&gt;") & """")
+                        "=""" & curNode.ChildNodes.Item(intCounter).Attributes.Item(j).Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;") & """")
                         If curNode.ChildNodes.Item(intCounter).Attributes.Item(j).Name = "check" Then blnCheck = True
                     Next
                     res.Append(">")
@@ -509,8 +509,8 @@ Public Class cls_Synergy_FB
                                                                            '                                       / contact_list / contact {+ attributes telephone_id, com_tel_type, category } & telephone
                                     xmlw.WriteStartElement("address")
                                     xmlw.WriteStartElement("postal")
-                                    xmlw.WriteAttributeString("id", oDBreader.Item("ADDRESS_ID"))
-                                    xmlw.WriteElementString("title", oDBreader.Item("ADDRESS_TYPE_DESCRIPTION"))
+                                    xmlw.WriteAttributeString("id", IfNull(oDBreader.Item("ADDRESS_ID"), Nothing, True))
+                                    xmlw.WriteElementString("title", IfNull(oDBreader.Item("ADDRESS_TYPE_DESCRIPTION"), Nothing, True))
                                     xmlw.WriteElementString("address_1", CleanText(IfNull(oDBreader.Item("ADDRESS_LINE_1"), Nothing, True)))
                                     xmlw.WriteElementString("address_2", CleanText(IfNull(oDBreader.Item("ADDRESS_LINE_2"), Nothing, True)))
                                     xmlw.WriteElementString("address_3", CleanText(IfNull(oDBreader.Item("ADDRESS_LINE_3"), Nothing, True)))
@@ -563,7 +563,7 @@ Public Class cls_Synergy_FB
                                     End If
                                     'Work email address
                                     If Not String.IsNullOrEmpty(IfNull(oDBreader.Item("WORK_EMAIL"), Nothing, True)) Then
-                                        xmlw.WriteRaw(GetEmailXML(oDBreader.Item("WORK_EMAIL"), iID, "Home"))
+                                        xmlw.WriteRaw(GetEmailXML(oDBreader.Item("WORK_EMAIL"), iID, "Work"))
                                     End If
                                     If Not String.IsNullOrEmpty(IfNull(oDBreader.Item("OTHER1_EMAIL"), Nothing, True)) Then
                                         xmlw.WriteRaw(GetEmailXML(oDBreader.Item("OTHER1_EMAIL"), iID, "Other"))
@@ -572,7 +572,7 @@ Public Class cls_Synergy_FB
                                         xmlw.WriteRaw(GetEmailXML(oDBreader.Item("OTHER2_EMAIL"), iID, "Other"))
                                     End If
                                     If Not String.IsNullOrEmpty(IfNull(oDBreader.Item("OTHER3_EMAIL"), Nothing, True)) Then
-                                        xmlw.WriteRaw(GetEmailXML(oDBreader.Item("OTHER3_EMAIL"), 0, "Other"))
+                                        xmlw.WriteRaw(GetEmailXML(oDBreader.Item("OTHER3_EMAIL"), iID, "Other"))
                                     End If
                                     xmlw.WriteEndElement() 'contact_list
 
@@ -809,7 +809,7 @@ Public Class cls_Synergy_FB
 
                 Try
                     Using encounterCommand As OdbcCommand = NewCommand("INSERT INTO ENCOUNTER (ENCOUNTER_ID, LOCATION_ID, SEEN_BY, RESPONSIBLE_STAFF, INFORMATION_SOURCE_TYPE, ENCOUNTER_TIME, PATIENT_ID) " & _
-                                                        "VALUES ({0}, {1}, {2}, {2}, {3}, {4:hhmmss00}, {5})", _
+                                                        "VALUES ({0}, {1}, {2}, {2}, {3}, {4:HHmmss00}, {5})", _
                                                         New Object() {encounterId, staffDefaultSite, staffId, staffDefaultSource, EntryDate, iID})
                         encounterCommand.Transaction = transaction
                         If encounterCommand.ExecuteNonQuery <> 1 Then
@@ -1288,7 +1288,7 @@ Public Class cls_Synergy_FB
             _logger.WriteFile(result.ToString, query.Replace(" ", "_").Replace("*", "").Replace(">", "").Replace("<", "") & ".xml")
         End If
 
-        Return String.Empty
+        Return result.ToString
 
     End Function
 
