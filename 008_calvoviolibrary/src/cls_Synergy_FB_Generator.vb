@@ -21,10 +21,10 @@ Public Class cls_Synergy_FB_Generator
                                                _generatorName, _incrementSize),
                                  dbConnection)
 
-      _lastIdGiven = CInt(cmd.ExecuteScalar())
-      ' If GEN_ID returns 110 with an increment of 10, this instance hands out 111 through 120
+      _ceiling = CInt(cmd.ExecuteScalar())
+      ' If GEN_ID returns 110 with an increment of 10, this instance hands out 101 through 110
       ' before asking the database again.
-      _ceiling = _lastIdGiven + _incrementSize
+      _lastIdGiven = _ceiling - _incrementSize
 
     End Using
 
