@@ -70,8 +70,9 @@ Namespace calvovio.library
                     strRequest = LCase(xmlRequest.ChildNodes.Item(x).Name)
                     If strRequest <> "#comment" And strRequest <> "#text" Then
                         tSB.Append("<" & strRequest)
+                        check = False
                         For i = 0 To xmlRequest.ChildNodes.Item(x).Attributes.Count - 1
-                            tSB.Append(" " & xmlRequest.ChildNodes.Item(x).Attributes.Item(i).Name & "=""" & xmlRequest.ChildNodes.Item(x).Attributes.Item(i).Value.Replace("<", "&lt;").Replace(">", "&gt;") & """")
+                            tSB.Append(" " & xmlRequest.ChildNodes.Item(x).Attributes.Item(i).Name & "=""" & xmlRequest.ChildNodes.Item(x).Attributes.Item(i).Value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;") & """")
                             If xmlRequest.ChildNodes.Item(x).Attributes.Item(i).Name = "check" Then
                                 check = True
                             End If
@@ -601,7 +602,7 @@ Namespace calvovio.library
                             result.Append("<location id=""" & tDefReferralIndex(top_location).ID & """ score=""" & Int(tDefReferralIndex(top_location).Total) & """><![CDATA[" & tDefReferralIndex(top_location).Primary & IIf(tDefReferralIndex(top_location).Secondary = "", "", "(" & tDefReferralIndex(top_location).Secondary & ")") & "]]></location>")
                             result.Append("<specialty id=""" & tDefReferralIndex(top_specialty).ID & """ score=""" & Int(tDefReferralIndex(top_specialty).Total) & """><![CDATA[" & tDefReferralIndex(top_specialty).Primary & IIf(tDefReferralIndex(top_specialty).Secondary = "", "", "(" & tDefReferralIndex(top_specialty).Secondary & ")") & "]]></specialty>")
 
-                            If top_location = 0 Or top_specialty = 0 And ModCALVOVIO.ReferralSetup.bUnmatchedContent Or top_location <> 0 And top_specialty <> 0 And ModCALVOVIO.ReferralSetup.bMatchedContent Then
+                            If (top_location = 0 Or top_specialty = 0) And ModCALVOVIO.ReferralSetup.bUnmatchedContent Or top_location <> 0 And top_specialty <> 0 And ModCALVOVIO.ReferralSetup.bMatchedContent Then
                                 result.Append("<content><![CDATA[" & s & "]]></content>")
                             Else
                                 result.Append("<content><![CDATA[]]></content>")
@@ -720,7 +721,7 @@ Namespace calvovio.library
 
                             Try 'now pull the summary (if required) - returns a list of documents
                                 'first the letter
-                                oCache = Cache_Check_DB(API_VISION, "dbRefLetter|" & hosp_no & "|" & oRs.Fields("entity_id").Value, intCache)
+                                oCache = Cache_Check_DB(API_VISION, "dbReqLetter|" & hosp_no & "|" & oRs.Fields("entity_id").Value, intCache)
                                 If oCache Is Nothing Then
                                     oRs2 = New ADODB.Recordset
                                     Try
@@ -728,7 +729,7 @@ Namespace calvovio.library
                                     Catch db_ex As Exception
                                         Return XML_Error("patient_requests", "API Error - VisOLEDB recordset", "Failure establishing query: " & db_ex.Message)
                                     End Try
-                                    If intCache >= 0 Then Cache_Save_DB(API_VISION, "dbRefLetter|" & hosp_no & "|" & oRs.Fields("entity_id").Value, oRs2)
+                                    If intCache >= 0 Then Cache_Save_DB(API_VISION, "dbReqLetter|" & hosp_no & "|" & oRs.Fields("entity_id").Value, oRs2)
                                 Else
                                     oRs2 = oCache
                                 End If
@@ -826,7 +827,7 @@ Namespace calvovio.library
                             result.Append("<location id=""" & tDefReferralIndex(top_location).ID & """ score=""" & Int(tDefReferralIndex(top_location).Total) & """><![CDATA[" & tDefReferralIndex(top_location).Primary & IIf(tDefReferralIndex(top_location).Secondary = "", "", "(" & tDefReferralIndex(top_location).Secondary & ")") & "]]></location>")
                             result.Append("<specialty id=""" & tDefReferralIndex(top_specialty).ID & """ score=""" & Int(tDefReferralIndex(top_specialty).Total) & """><![CDATA[" & tDefReferralIndex(top_specialty).Primary & IIf(tDefReferralIndex(top_specialty).Secondary = "", "", "(" & tDefReferralIndex(top_specialty).Secondary & ")") & "]]></specialty>")
 
-                            If top_location = 0 Or top_specialty = 0 And ModCALVOVIO.ReferralSetup.bUnmatchedContent Or top_location <> 0 And top_specialty <> 0 And ModCALVOVIO.ReferralSetup.bMatchedContent Then
+                            If (top_location = 0 Or top_specialty = 0) And ModCALVOVIO.ReferralSetup.bUnmatchedContent Or top_location <> 0 And top_specialty <> 0 And ModCALVOVIO.ReferralSetup.bMatchedContent Then
                                 result.Append("<content><![CDATA[" & s & "]]></content>")
                             Else
                                 result.Append("<content><![CDATA[]]></content>")
@@ -994,7 +995,7 @@ Namespace calvovio.library
             Dim sepChar As String = "|"
             If Not sep_char Is Nothing Then sepChar = sep_char.InnerText
             Dim theCodes() As String = codes.InnerText.Split(CChar(sepChar))
-            If theCodes.Length = 0 Then
+            If String.IsNullOrEmpty(codes.InnerText) OrElse theCodes.Length = 0 Then
                 Return XML_Error("patient_coded_data", "Invalid codes attribute", "Cannot be empty")
             End If
 
