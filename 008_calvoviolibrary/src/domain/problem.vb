@@ -69,7 +69,7 @@ Public Class problem
 			target.Coding = Nothing
 		Else
 			target.Coding = New coded_data()
-			target.Coding.Clone(Coding)
+			Coding.Clone(target.Coding)
 		End If
 	End Sub
 End Class
