@@ -22,6 +22,12 @@ Public Class CertificateForPage
             If String.Compare(source.Scheme, System.Uri.UriSchemeHttps, True) = 0 Then
                 Me.Certificate = Nothing
                 Me.Domain = left
+                If _fetch.IsBusy Then
+                    _fetch.CancelAsync()
+                    _fetch = New BackgroundWorker With {
+                        .WorkerSupportsCancellation = True
+                    }
+                End If
                 _fetch.RunWorkerAsync(Me.Domain)
             Else
                 Me.Domain = left
