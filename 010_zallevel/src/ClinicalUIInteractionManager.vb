@@ -280,6 +280,7 @@ Public Class ClinicalUIInteractionManager
                     _staff = api.staff_getcurrent()
                 Catch excp As MISISAPIException
                     MyTrace.ClinicalUIInteractionManager.TraceEvent(TraceEventType.Error, 0, "GatherState: Exception in staff_getcurrent: {0}", excp)
+                    If api IsNot _theAPI Then api.Teardown()
                     Teardown()
                     Return States.LoggedOut
                 End Try
@@ -291,6 +292,7 @@ Public Class ClinicalUIInteractionManager
                     _organisation = api.primary_organisation
                 Catch excp As MISISAPIException
                     MyTrace.ClinicalUIInteractionManager.TraceEvent(TraceEventType.Error, 0, "GatherState: Exception in primary_organisation: {0}", excp)
+                    If api IsNot _theAPI Then api.Teardown()
                     Teardown()
                     Return States.LoggedOut
                 End Try
@@ -664,7 +666,7 @@ Public Class ClinicalUIInteractionManager
             Throw New InvalidOperationException("API is not connected")
         End If
 
-        Return _theAPI.cancel_appointment(patientId, appointmentId)
+        Return MakeCall(Of String)(Function() _theAPI.cancel_appointment(patientId, appointmentId))
     End Function
 
 
