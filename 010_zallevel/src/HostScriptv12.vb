@@ -28,6 +28,8 @@ Public Class HostScriptv12
             Return current.Result
         Catch ex As OperationCanceledException
             Throw New Exception("task cancelled", ex)
+        Catch ex As AggregateException When TypeOf ex.InnerException Is OperationCanceledException
+            Throw New Exception("task cancelled", ex.InnerException)
         End Try
     End Function
 
