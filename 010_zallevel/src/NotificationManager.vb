@@ -125,14 +125,18 @@ Public Class NotificationManager
 		SyncLock Me._notifications
 			If Me._notifications.Count > 0 Then
 				n = Me._notifications.Dequeue
+			Else
+				Me._notifier.Visible = False
+				Me.StopTimer()
 			End If
 		End SyncLock
 
-		If n Is Nothing Then
-			Me._notifier.Visible = False
-			Me.StopTimer()
-		Else
-			Me.ShowNow(n)
+		If n IsNot Nothing Then
+			Try
+				Me.ShowNow(n)
+			Catch ex As Exception
+				MyTrace.NotificationManager.TraceEvent(TraceEventType.Error, 0, "Tick: {0}", ex)
+			End Try
 		End If
 	End Sub
 
