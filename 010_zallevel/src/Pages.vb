@@ -11,7 +11,7 @@ Class Pages
 		End If
 
 		Dim asm As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly
-		Dim resourceName As String = url.PathAndQuery
+		Dim resourceName As String = url.AbsolutePath
 		resourceName = resourceName.Replace("/", String.Empty)
 		resourceName = resourceName.Replace("\", String.Empty)
 		resourceName = "zallevel." & resourceName
