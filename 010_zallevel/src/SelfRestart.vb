@@ -31,7 +31,7 @@ Public Class SelfRestart
 				.Arguments &= " -devaids"
 			End If
 			If Me.navigateTo IsNot Nothing Then
-				.Arguments &= " " & Me.navigateTo.ToString
+				.Arguments &= " """ & Me.navigateTo.OriginalString & """"
 			End If
 		End With
 
