@@ -584,8 +584,10 @@ Namespace configuration
                 Throw New ArgumentNullException("elementName")
             End If
             Dim node As XPathNavigator = nav.SelectSingleNode(elementName)
-            If value Is Nothing AndAlso node IsNot Nothing Then
-                node.DeleteSelf()
+            If value Is Nothing Then
+                If node IsNot Nothing Then
+                    node.DeleteSelf()
+                End If
                 Return
             End If
             If node Is Nothing Then
