@@ -36,7 +36,7 @@ Namespace configuration
     Public Sub Persist(nav As XPathNavigator) Implements IPersistableSettings.Persist
       Put(nav, "host", Host)
       Put(nav, "port", Port)
-      Put(nav, "SSL", SSL)
+      Put(nav, "ssl", SSL)
       Put(nav, "timeout", Timeout)
     End Sub
 
