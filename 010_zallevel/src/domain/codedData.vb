@@ -41,7 +41,7 @@ Public Class codedDataWithValue
         If source Is Nothing Then Throw New ArgumentNullException("source")
         Dim lookup As IDictionary(Of String, Object) = source
         AssignedDate = If(lookup.ContainsKey("AssignedDate"), source.AssignedDate, Nothing)
-        CodeValue = If(lookup.ContainsKey("code"), source.CodeValue, Nothing)
+        CodeValue = If(lookup.ContainsKey("code"), lookup("code"), Nothing)
         CodeScheme = If(lookup.ContainsKey("codeScheme"), source.CodeScheme, Nothing)
         CodeTerm = If(lookup.ContainsKey("codeTerm"), source.CodeTerm, Nothing)
         CodeDescriptionId = If(lookup.ContainsKey("CodeDescriptionId"), source.CodeDescriptionId, Nothing)
