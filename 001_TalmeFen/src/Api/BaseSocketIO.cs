@@ -133,11 +133,18 @@ namespace TalmeFen.Api
         private void SubscribeToChannels(object a, EventArgs e)
         {
             // The async lambda is fire-and-forget: the handler returns before the emits finish and
-            // their exceptions are not observed here.
+            // their exceptions are logged inside the lambda rather than rethrown.
             channels.ForEach(async channelName =>
             {
-                var subscribeModel = new SubscribeModel(channelName, agent.Token);
-                await socketIO.EmitAsync("subscribe", subscribeModel);
+                try
+                {
+                    var subscribeModel = new SubscribeModel(channelName, agent.Token);
+                    await socketIO.EmitAsync("subscribe", subscribeModel);
+                }
+                catch (Exception ex)
+                {
+                    this.LogSocketError(ex);
+                }
             });
         }
     }
