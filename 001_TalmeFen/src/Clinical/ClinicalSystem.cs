@@ -152,6 +152,7 @@ namespace TalmeFen.Clinical
                             comAsked = true;
                             formOpener.ShowMessageBox("An EMIS Web component is required in order to connect, do you want to install this now? This will require Admin privileges on your computer.", "TalmeFen: EMIS Web Component missing", MessageBoxButtons.OK);
                             registerService.RegisterEmPaccWeb();
+                            throw;
                         }
                         else
                         {
