@@ -31,12 +31,11 @@ namespace TalmeFen.Api
             loggingService = _loggingService;
             statusService = _statusService;
 
-            EventArgs? lastError = null;
             socketIO.OnError += (s, e) => HandleConnectionIssue(e);
-            // Reconnect failure only records its args; the reconnect-error handler then reports
-            // whatever was last recorded, which may still be null.
-            socketIO.OnReconnectFailed += (s, e) => lastError = e;
-            socketIO.OnReconnectError += (s, e) => HandleConnectionIssue(lastError);
+            // Reconnect failure and reconnect errors each report their own args and start the
+            // retry loop.
+            socketIO.OnReconnectFailed += (s, e) => HandleConnectionIssue(e);
+            socketIO.OnReconnectError += (s, e) => HandleConnectionIssue(e);
             socketIO.OnConnected += SubscribeToChannels;
             // Every incoming event carries the channel name at index 0 and a JSON payload at index
             // 1; an event without both will throw here.
@@ -66,7 +65,12 @@ namespace TalmeFen.Api
                 // Snapshot with ToList so a callback may register or remove handlers without
                 // breaking the loop; every matching callback runs, including duplicates registered
                 // with On.
-                callbacks.Where(i => i.eventName == eventName && i.channelName == channelName).ToList().ForEach(i => i.callback.Invoke(response));
+                List<dynamic> matching;
+                lock (callbacks)
+                {
+                    matching = callbacks.Where(i => i.eventName == eventName && i.channelName == channelName).ToList();
+                }
+                matching.ForEach(i => i.callback.Invoke(response));
             });
 
             socketIO.ConnectAsync();
@@ -85,9 +89,12 @@ namespace TalmeFen.Api
                 socketIO.ConnectAsync();
             }
 
-            if (!channels.Contains(channelName))
+            lock (channels)
             {
-                channels.Add(channelName);
+                if (!channels.Contains(channelName))
+                {
+                    channels.Add(channelName);
+                }
             }
 
             if (socketIO.Connected)
@@ -106,8 +113,14 @@ namespace TalmeFen.Api
         {
             // Dropping the channel first stops a later reconnect from rejoining it, even when the
             // socket is down and no unsubscribe is sent.
-            channels.Remove(channelName);
-            callbacks.RemoveAll(i => i.channelName == channelName);
+            lock (channels)
+            {
+                channels.Remove(channelName);
+            }
+            lock (callbacks)
+            {
+                callbacks.RemoveAll(i => i.channelName == channelName);
+            }
 
             if (socketIO.Connected)
             {
@@ -118,7 +131,10 @@ namespace TalmeFen.Api
 
         public async Task Whisper(string channel, string eventName, object data)
         {
-            socketIO.ConnectAsync();
+            if (!socketIO.Connected)
+            {
+                await socketIO.ConnectAsync();
+            }
             // The server receives the event name with a "client-" prefix.
             await socketIO.EmitAsync("client event", new { channel, eventName = "client-" + eventName, data });
         }
@@ -142,7 +158,10 @@ namespace TalmeFen.Api
 
             // Stored as an anonymous object and read back dynamically, so the property names
             // eventName, channelName and callback must stay as they are.
-            callbacks.Add(new { eventName, channelName, callback = handler });
+            lock (callbacks)
+            {
+                callbacks.Add(new { eventName, channelName, callback = handler });
+            }
         }
 
         private void SubscribeToChannels(object? a, EventArgs e)
@@ -157,7 +176,11 @@ namespace TalmeFen.Api
 
                 // Iterates a copy because Subscribe or Unsubscribe may change the list while this
                 // runs.
-                List<string> channelsCopy = new(channels);
+                List<string> channelsCopy;
+                lock (channels)
+                {
+                    channelsCopy = new(channels);
+                }
                 foreach (string channelName in channelsCopy)
                 {
                     // Not awaited; each channel subscribes on its own and its errors stay inside
