@@ -30,7 +30,7 @@ namespace TalmeFen.Api
         {
             // Keys and values are joined as given, not URL-encoded; {a:1, b:2} gives "?a=1&b=2",
             // and an empty dictionary adds nothing.
-            string paramValue = String.Join("&", urlParams.Select(x => x.Key + "=" + x.Value));
+            string paramValue = urlParams == null ? "" : String.Join("&", urlParams.Select(x => x.Key + "=" + x.Value));
             if (!string.IsNullOrEmpty(paramValue))
             {
                 paramValue = "?" + paramValue;
