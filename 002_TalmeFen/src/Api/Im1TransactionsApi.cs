@@ -27,7 +27,7 @@ namespace TalmeFen.Api
                 {
                     // Keeps only the first line after "Exception:", e.g. "X --->
                     // System.IO.IOException: Disk full\r\n at ..." gives "Disk full".
-                    string exceptionMessage = split[1].Split(["\r\n"], StringSplitOptions.None)[0];
+                    string exceptionMessage = split[1].Split(["\r\n", "\n"], StringSplitOptions.None)[0];
                     return exceptionMessage.Trim();
                 }
                 return lastSplit.Trim();
@@ -43,7 +43,7 @@ namespace TalmeFen.Api
             {
                 Query = GraphQLQueries.Im1TransactionQueries.RecordIm1Transaction.Item2,
                 OperationName = GraphQLQueries.Im1TransactionQueries.RecordIm1Transaction.Item1,
-                Variables = new { insert = new { wcmsId, method, request = request != null ? JsonConvert.SerializeObject(request) : "", exception = exception?.ToString(), success = exception == null, responseTime = responseTimeMilliseconds, errorText = ConvertErrorMessage(exception?.Message ?? ""), api_id = (int?)apiId, agent_version = agentVersion, num_of_attachments = numAttachments } }
+                Variables = new { insert = new { wcmsId, method, request = request != null ? JsonConvert.SerializeObject(request) : "", exception = exception?.ToString(), success = exception == null, responseTime = responseTimeMilliseconds, errorText = ConvertErrorMessage(exception?.ToString() ?? ""), api_id = (int?)apiId, agent_version = agentVersion, num_of_attachments = numAttachments } }
             };
 
             await baseGraphQL.SendMutationAsync<object>(graphQLRequest);
