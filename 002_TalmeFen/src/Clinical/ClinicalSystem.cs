@@ -55,7 +55,15 @@ namespace TalmeFen.Clinical
         {
 			// The same token cancels the queued task and is checked after setup. Dispose cancels
 			// it, so a reconnect already in flight stops instead of reporting connected.
-			var ct = reconnectTokenSource.Token;
+			CancellationToken ct;
+			try
+			{
+				ct = reconnectTokenSource.Token;
+			}
+			catch (ObjectDisposedException)
+			{
+				return Task.CompletedTask;
+			}
 			return Task.Run(() =>
 			{
 				try
@@ -106,6 +114,7 @@ namespace TalmeFen.Clinical
 					ct.ThrowIfCancellationRequested();
 
 
+					reconnectTimer.Stop();
 					IsConnected = true;
 					Connected?.Invoke(this, EventArgs.Empty);
 					statusService.ClinicalSuccessStatus();
@@ -492,7 +501,7 @@ namespace TalmeFen.Clinical
 
 		protected virtual void Dispose(bool disposing)
 		{
-			if (!disposedValue)
+			if (!disposedValue && disposing)
 			{
 				// Cancel first, so a pending or running Connect aborts before the timers and API
 				// are torn down.
@@ -502,7 +511,7 @@ namespace TalmeFen.Clinical
 				stateTimer.Dispose();
 
 				// Set before the API calls, so a throw from Teardown cannot make cleanup run a
-				// second time. The finalizer runs the same cleanup.
+				// second time. The finalizer does no cleanup.
 				disposedValue = true;
 
 				try
