@@ -39,7 +39,7 @@ public class PipeService : IPipeService
                 server.AllowUsersReadWrite();
                 server.ClientConnected += (o, args) =>
                 {
-                    clients.Add(args.Connection.PipeName);
+                    lock (clients) clients.Add(args.Connection.PipeName);
                     Facade.Log.LogInformation("Client {pipeName} connected", args.Connection.PipeName);
                 };
                 server.ExceptionOccurred += (o, args) =>
@@ -48,7 +48,7 @@ public class PipeService : IPipeService
                 };
                 server.ClientDisconnected += (o, args) =>
                 {
-                    clients.Remove(args.Connection.PipeName);
+                    lock (clients) clients.Remove(args.Connection.PipeName);
                     Facade.Log.LogInformation("Client {pipeName} disconnected", args.Connection.PipeName);
                 };
                 await server.StartAsync();
@@ -72,7 +72,12 @@ public class PipeService : IPipeService
         {
             try
             {
-                if (server != null && clients.Count > 0 && messageQueue.TryDequeue(out string? msg))
+                string? msg = null;
+                bool hasClients;
+                lock (clients) hasClients = clients.Count > 0;
+                if (server != null && hasClients)
+                    lock (messageQueue) messageQueue.TryDequeue(out msg);
+                if (server != null && msg != null)
                 {
                     Facade.Log.LogInformation("sending message {message}", msg);
                     await server.WriteAsync(msg);
@@ -97,8 +102,11 @@ public class PipeService : IPipeService
             };
             string msg = JsonConvert.SerializeObject(data, settings);
             Facade.Log.LogInformation("queueing message {message}", msg);
-            if (!messageQueue.Contains(msg))
-                messageQueue.Enqueue(msg);
+            lock (messageQueue)
+            {
+                if (!messageQueue.Contains(msg))
+                    messageQueue.Enqueue(msg);
+            }
         }
         catch (Exception ex) 
         {
