@@ -288,8 +288,8 @@ namespace EvvovelToolbar.Pages
       var xPos = toolbarX + windowXOffset;
       var positions = new List<Point>
       {
-        new Point(toolbarXLocation, defaultY),
-        new Point(toolbarXLocation, resetY),
+        new Point(xPos, defaultY),
+        new Point(xPos, resetY),
         new Point(defaultX, defaultY),
         new Point(defaultX, resetY),
       };
