@@ -1,11 +1,13 @@
 using System;
 using System.IO;
 using System.Reactive.Disposables;
+using System.Reactive.Threading.Tasks;
 using System.Threading.Tasks;
 using EvvovelToolbar.Utility;
 using Microsoft.Web.WebView2.Core;
 using Microsoft.Web.WebView2.Wpf;
 using ReactiveUI;
+using Splat;
 using zallevel;
 
 namespace EvvovelToolbar.Pages
@@ -29,7 +31,8 @@ namespace EvvovelToolbar.Pages
           {
             return null;
           }
-        }).BindTo(this, v => v.ViewModel.WindowBrowser);
+        }).BindTo(this, v => v.ViewModel.WindowBrowser)
+          .DisposeWith(disposableRegistration);
 
         this.OneWayBind(ViewModel, vm => vm.WindowVisible, v => v.WindowGrid.Visibility)
           .DisposeWith(disposableRegistration);
@@ -48,7 +51,9 @@ namespace EvvovelToolbar.Pages
 
         // Not awaited; the address binding is only set up after the core browser is created, so a
         // navigation cannot be attempted before WebView2 is ready.
-        InitializeWebView2Async(disposableRegistration);
+        InitializeWebView2Async(disposableRegistration).ToObservable()
+          .Subscribe(_ => { }, ex => LogHost.Default.Error(ex, "WebView2 initialisation failed."))
+          .DisposeWith(disposableRegistration);
       });
     }
 
