@@ -346,8 +346,9 @@ namespace EvvovelToolbar.Pages
                     messageTimer.Stop();
                     messageTimer.Interval = e.Time;
                     messageTimer.AutoReset = false;
-                    // This subscribes again on every message, so Hide runs once for each message
-                    // received so far when the timer fires.
+                    // Any earlier subscription is removed first, so Hide runs once when the timer
+                    // fires.
+                    messageTimer.Elapsed -= Hide;
                     messageTimer.Elapsed += Hide;
                     messageTimer.Start();
                 }, null);
