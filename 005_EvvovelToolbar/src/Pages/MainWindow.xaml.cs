@@ -8,11 +8,13 @@ using System.Linq;
 using System.Reactive;
 using System.Reactive.Disposables;
 using System.Reactive.Linq;
+using System.Reactive.Threading.Tasks;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
 using Microsoft.Web.WebView2.Core;
+using Splat;
 
 namespace EvvovelToolbar.Pages
 {
@@ -30,7 +32,8 @@ namespace EvvovelToolbar.Pages
             {
                 // OpenMode changed, so update the launch option checkmarks
                 this.WhenAnyValue(v => v.ViewModel!.OpenMode)
-                    .Subscribe(HandleOpenModeChange);
+                    .Subscribe(HandleOpenModeChange)
+                    .DisposeWith(disposableRegistration);
 
                 // Wire up checkbox radio style checkmark click behaviour
                 this.WhenAnyValue(x => x.FullAndToolbar.IsChecked)
@@ -39,17 +42,20 @@ namespace EvvovelToolbar.Pages
                         // Only a true value is acted on. Unchecking an item never changes
                         // OpenMode.
                         if (fullAndToolbar) ViewModel.OpenMode = Enums.OpenModes.DesktopAndToolbar;
-                    });
+                    })
+                    .DisposeWith(disposableRegistration);
                 this.WhenAnyValue(v => v.Full.IsChecked)
                     .Subscribe(fullOnly =>
                     {
                         if (fullOnly) ViewModel.OpenMode = Enums.OpenModes.DesktopOnly;
-                    });
+                    })
+                    .DisposeWith(disposableRegistration);
                 this.WhenAnyValue(v => v.Toolbar.IsChecked)
                     .Subscribe(toolbarOnly =>
                     {
                         if (toolbarOnly) ViewModel.OpenMode = Enums.OpenModes.ToolbarOnly;
-                    });
+                    })
+                    .DisposeWith(disposableRegistration);
 
                 // The window position is bound two-way, so DragMove updates the stored location
                 // and view model changes move the window.
@@ -156,7 +162,9 @@ namespace EvvovelToolbar.Pages
 
                 // Point it at the app data folder because the program may be installed in a local folder with no access
                 // The above doesn't need admin rights, while the built in one needs admin rights.
-                InitializeWebView2Async(disposableRegistration);
+                InitializeWebView2Async(disposableRegistration).ToObservable()
+                    .Subscribe(_ => { }, ex => LogHost.Default.Error(ex, "WebView2 initialisation failed."))
+                    .DisposeWith(disposableRegistration);
 
             });
             // Size changes are forwarded through ToolbarSizeChanged so listeners on IMainWindow
@@ -229,12 +237,10 @@ namespace EvvovelToolbar.Pages
         /// </summary>
         private void HandleOpenModeChange(Enums.OpenModes? openMode)
         {
-            if (openMode == Enums.OpenModes.ToolbarOnly)
-                Toolbar.IsChecked = true;
-            else if (openMode == Enums.OpenModes.DesktopOnly)
-                Full.IsChecked = true;
-            else
-                FullAndToolbar.IsChecked = true;
+            Toolbar.IsChecked = openMode == Enums.OpenModes.ToolbarOnly;
+            Full.IsChecked = openMode == Enums.OpenModes.DesktopOnly;
+            FullAndToolbar.IsChecked = openMode != Enums.OpenModes.ToolbarOnly
+                && openMode != Enums.OpenModes.DesktopOnly;
         }
 
         /// <summary>
