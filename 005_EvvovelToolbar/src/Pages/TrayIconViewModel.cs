@@ -223,7 +223,18 @@ namespace EvvovelToolbar.Pages
                 browserForm = browserFormFactory.GetInstance(url: url, isFirst: isFirst);
                 // WebView2 must be initialised before host objects are registered in the page's
                 // script repository.
-                await browserForm.InitialiseWebView2();
+                try
+                {
+                    await browserForm.InitialiseWebView2();
+                }
+                catch (Exception ex)
+                {
+                    // The form was never shown, so it is released and a later request creates a
+                    // new one.
+                    browserForm = null;
+                    LogHost.Default.Error(ex, "WebView2 initialisation failed.");
+                    return;
+                }
                 browserForm.SetInJavaScriptRepo("toolbarFunctions", toolbarFunctions);
                 browserForm.SetInJavaScriptRepo("browserType", new BrowserType("full"));
                 browserForm.Closing += (s, e) =>
