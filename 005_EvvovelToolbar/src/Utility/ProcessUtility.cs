@@ -6,7 +6,7 @@ namespace EvvovelToolbar.Utility {
   /// </summary>
   internal class ProcessUtility : IProcessUtility {
     public void Start(string fileName) {
-      Process.Start(fileName);
+      Process.Start(new ProcessStartInfo(fileName) { UseShellExecute = true });
     }
   }
 }
