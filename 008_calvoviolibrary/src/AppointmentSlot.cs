@@ -130,7 +130,7 @@ namespace calvovio.library
             oWriter.WriteElementString("start_dtg", this._startTime.ToString("yyyy-MM-dd HH:mm:ss"));
             // Duration is written in minutes, with 0 when unset, so a missing duration cannot be
             // told apart from a zero one. For example, 90 seconds gives 1.5.
-            oWriter.WriteElementString("duration", Conversions.ToString(_duration.HasValue ? _duration.Value.TotalMinutes : 0.0));
+            oWriter.WriteElementString("duration", XmlConvert.ToString(_duration.HasValue ? _duration.Value.TotalMinutes : 0.0));
             oWriter = null;
         }
     }
