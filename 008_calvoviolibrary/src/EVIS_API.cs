@@ -344,15 +344,20 @@ namespace calvovio.library
 						// Slots without a patient element keep the default Patient value.
 						if(patientNode != null)
 						{
-							appointmentSlot.Patient = new calvovio.library.domain.patient_demographics()
+							string dobText = calvovio.library.class42.Parser.GetValue(patientNode, "dob");
+							var patient = new calvovio.library.domain.patient_demographics()
 							{
 								ID = calvovio.library.class42.Parser.GetValue(patientNode, "id"),
 								Title = calvovio.library.class42.Parser.GetValue(patientNode, "title"),
 								Forename = calvovio.library.class42.Parser.GetValue(patientNode, "forename"),
 								Surname = calvovio.library.class42.Parser.GetValue(patientNode, "surname"),
-								Sex = calvovio.library.class42.Parser.GetValue(patientNode, "sex"),
-								DOB = Conversions.ToDate(calvovio.library.class42.Parser.GetValue(patientNode, "dob"))
+								Sex = calvovio.library.class42.Parser.GetValue(patientNode, "sex")
 							};
+							if(!String.IsNullOrEmpty(dobText))
+							{
+								patient.DOB = Conversions.ToDate(dobText);
+							}
+							appointmentSlot.Patient = patient;
 						}
 
 						appointmentSlots.Add(appointmentSlot);
