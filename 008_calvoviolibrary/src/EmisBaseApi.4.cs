@@ -526,9 +526,9 @@ namespace calvovio.library {
             else
             {
                 // Sessions are sorted by date so that the group counting below walks days in
-                // order. Sessions from overlapping windows or several slot types can appear more
-                // than once.
-                _tempAppointmentSessionCache = _tempAppointmentSessionCache.OrderBy(x => x.Item1).ToList();
+                // order. A session returned by overlapping windows or several slot types is kept
+                // only once.
+                _tempAppointmentSessionCache = _tempAppointmentSessionCache.GroupBy(x => x.Item2.Id).Select(g => g.First()).OrderBy(x => x.Item1).ToList();
 
                 var syncedGroups = 0;
                 var syncedDate = DateTime.MinValue;
@@ -539,13 +539,13 @@ namespace calvovio.library {
                     var itemDate = item.Item1;
 
                     // A new group starts whenever the session date changes from the previous one.
-                    // Stopping once syncedGroups reaches minGroups means only minGroups - 1
-                    // distinct dates are fetched. With the default of 10, sessions from the first
-                    // 9 dates are fetched. A minGroups of 1 or less fetches nothing.
+                    // Stopping once syncedGroups exceeds minGroups means minGroups distinct
+                    // dates are fetched. With the default of 10, sessions from the first
+                    // 10 dates are fetched. A minGroups of 0 or less fetches nothing.
                     if (DateTime.Compare(itemDate, syncedDate) != 0)
                         syncedGroups++;
 
-                    if (syncedGroups >= minGroups)
+                    if (syncedGroups > minGroups)
                         break;
 
                     syncedDate = itemDate;
