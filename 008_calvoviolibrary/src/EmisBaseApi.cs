@@ -448,10 +448,11 @@ namespace calvovio.library
                                     {
                                         AttachItemCommon(ref w, guid, info);
                                         w.WriteElementString("DisplayTerm", attach.Title);
-                                        // DescriptiveText is written empty for attachments. The
-                                        // display text comes from the title set on the first
-                                        // attachment only.
-                                        w.WriteElementString("DescriptiveText", "");
+                                        // DescriptiveText carries the attachment comments, which
+                                        // hold the detail on the first attachment. The display
+                                        // text comes from the title set on the first attachment
+                                        // only.
+                                        w.WriteElementString("DescriptiveText", attach.Comments ?? "");
                                         // need the file name only in the XML
                                         w.WriteElementString("Title", Path.GetFileName(strFile));
                                         // kinda dumb, but code assumes you operate in a accessible directory and don't wish to write full path to file
