@@ -198,9 +198,9 @@ namespace calvovio.library
             Title = "PCS";
             Interaction.AppActivate(ModCALVOVIO.FindWindow_Title(ref Title));
             MyProject.Computer.Keyboard.SendKeys("{F5}", true);
-            Strings.Replace(id, "{", "", 1, -1, CompareMethod.Binary);
-            Strings.Replace(id, "}", "", 1, -1, CompareMethod.Binary);
-            Strings.Replace(id, "~", "", 1, -1, CompareMethod.Binary);
+            id = Strings.Replace(id, "{", "", 1, -1, CompareMethod.Binary);
+            id = Strings.Replace(id, "}", "", 1, -1, CompareMethod.Binary);
+            id = Strings.Replace(id, "~", "", 1, -1, CompareMethod.Binary);
             MyProject.Computer.Keyboard.SendKeys(id, true);
             MyProject.Computer.Keyboard.SendKeys("{ENTER}", true);
         }
