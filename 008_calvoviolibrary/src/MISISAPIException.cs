@@ -61,7 +61,7 @@ namespace calvovio.library
             {
                 int test;
                 // The length of that prefix marks where the description is inserted.
-                test = (this.GetType().FullName + ": " + this.Message).Length;
+                test = (string.IsNullOrEmpty(this.Message) ? this.GetType().FullName : this.GetType().FullName + ": " + this.Message).Length;
                 result = base.ToString().Insert(test, ", Description=" + this.Description);
             }
             return result;
