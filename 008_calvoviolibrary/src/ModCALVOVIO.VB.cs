@@ -430,8 +430,8 @@ namespace calvovio.library
                     if (Strings.InStr(strNo, strExtn, Microsoft.VisualBasic.CompareMethod.Text) != 0)
                     {
                         // Everything after the marker is the extension. With "01234 567890 ext
-                        // 12", Extn is " 12" and the number part is "01234 567890 ".
-                        oOut.Extn = Strings.Right(strNo, checked(Strings.Len(strNo) - (Strings.InStr(strNo, strExtn, Microsoft.VisualBasic.CompareMethod.Text) + Strings.Len(strExtn))));
+                        // 12", Extn is "12" and the number part is "01234 567890 ".
+                        oOut.Extn = Strings.Trim(Strings.Right(strNo, checked(Strings.Len(strNo) - (Strings.InStr(strNo, strExtn, Microsoft.VisualBasic.CompareMethod.Text) - 1 + Strings.Len(strExtn)))));
                         strNo = Strings.Left(strNo, checked(Strings.InStr(strNo, strExtn, Microsoft.VisualBasic.CompareMethod.Text) - 1));
                         break;
                     }

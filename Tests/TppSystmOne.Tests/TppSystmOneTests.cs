@@ -106,6 +106,7 @@ namespace TppSystmOne.Tests
             Assert.Equal(new DateTime(1980, 4, 12), p.DOB);
             Assert.Equal("12 High Street", p.Addresses[0].Address1);
             Assert.Equal("TE1 1AA", p.Addresses[0].PostCode);
+            Assert.Equal("12", p.Contacts.OfType<telephoneContact>().Single(c => c.Title == "Work").Extn);
             Assert.True(p.Consent.SmsConsent);
         }
 

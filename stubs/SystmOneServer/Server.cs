@@ -42,7 +42,7 @@ namespace SystmOneServer
  <LoggedOnUser>drsmith</LoggedOnUser>
  <Patient><Identity><NHSNumber>9990000018</NHSNumber></Identity><Demographics><Title>Mrs</Title><FirstName>Jane</FirstName><MiddleNames>Anne</MiddleNames><Surname>Doe</Surname><KnownAs>Janie</KnownAs><DateOfBirth>1980-04-12</DateOfBirth><Sex>F</Sex>
   <Address><HouseNumber>12</HouseNumber><Road>High Street</Road><Town>Testford</Town><County>Testshire</County><Postcode>TE1 1AA</Postcode></Address>
-  <HomeTelephone>01234 567890</HomeTelephone><MobileTelephone>07700 900001</MobileTelephone><EmailAddress>jane.doe@example.com</EmailAddress><SMSConsent>Yes</SMSConsent><UsualGPUserName>drsmith</UsualGPUserName></Demographics></Patient>
+  <HomeTelephone>01234 567890</HomeTelephone><MobileTelephone>07700 900001</MobileTelephone><WorkTelephone>01234 500000 ext12</WorkTelephone><EmailAddress>jane.doe@example.com</EmailAddress><SMSConsent>Yes</SMSConsent><UsualGPUserName>drsmith</UsualGPUserName></Demographics></Patient>
  <Patient><Identity><NHSNumber>9990000026</NHSNumber></Identity><Demographics><Title>Mr</Title><FirstName>John</FirstName><Surname>Smith</Surname><DateOfBirth>1975-09-30</DateOfBirth><Sex>M</Sex>
   <Address><HouseName>Rose House</HouseName><HouseNumber>5</HouseNumber><Road>Mill Lane</Road><Town>Testford</Town><Postcode>TE1 2BB</Postcode></Address>
   <MobileTelephone>07700 900002</MobileTelephone><SMSConsent>No</SMSConsent><UsualGPUserName>drsmith</UsualGPUserName></Demographics></Patient>
