@@ -20,7 +20,7 @@ namespace calvovio.library
         public const string OEBloodPressureReading = "246..";
         public const string OESystolicBPReading = "2469.";
         public const string OEDiastolicBPReading = "246A.";
-        public const string SelfMeasuredBPReading = "246g";
+        public const string SelfMeasuredBPReading = "246g.";
         public const string DrugHypersensitivityNOS = "SN52.";
         public const string AllergyUnspecified = "SN53.";
         public const string FoodAllergy = "SN58.";
