@@ -56,7 +56,7 @@ namespace calvovio.library
         public override string ToString()
         {
             // Example: slot "42", 5 March 2024, session "7", site "3" gives "42-S|20240305|7|3".
-            return string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "S", this.OnDate.ToString("yyyyMMdd"), this._SessionId, this._SiteId }));
+            return string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "S", this.OnDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture), this._SessionId, this._SiteId }));
         }
 
         /// <summary>
