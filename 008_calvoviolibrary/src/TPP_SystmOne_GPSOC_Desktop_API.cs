@@ -171,6 +171,8 @@ namespace calvovio.library
             public byte[] buffer = new byte[bufferSize];
             // Received data string.  
             public StringBuilder finalResponse = new StringBuilder();
+            // Keeps partial multi-byte characters between chunks.
+            public Decoder decoder = new UTF8Encoding().GetDecoder();
         }
 
         /// <summary>
@@ -409,12 +411,21 @@ namespace calvovio.library
 
                 int bytesRead = client.EndReceive(ar);
                 // A zero-byte read appends nothing; if the text still lacks the terminator,
-                // another receive is started.
+                // the receive fails because the connection has closed.
                 if (bytesRead > 0)
-                    state.finalResponse.Append(new UTF8Encoding().GetString(state.buffer, 0, bytesRead));
+                {
+                    char[] chars = new char[state.decoder.GetCharCount(state.buffer, 0, bytesRead)];
+                    int charCount = state.decoder.GetChars(state.buffer, 0, bytesRead, chars, 0);
+                    state.finalResponse.Append(chars, 0, charCount);
+                }
 
                 if (state.finalResponse.ToString().EndsWith("\r\n"))
                 {
+                    goSignal.Set();
+                }
+                else if (bytesRead == 0)
+                {
+                    commsError = new MISISAPIException("API closed the connection before the response was complete");
                     goSignal.Set();
                 }
                 else
