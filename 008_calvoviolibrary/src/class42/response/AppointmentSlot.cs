@@ -46,8 +46,9 @@ namespace calvovio.library.class42.response
             _SlotType = Parser.GetValue(el, "SlotType", null);
             // DateTimeStart is parsed with the VB conversion, which follows the current culture,
             // and is then turned back into a string in that culture. SpecifyKind only labels the
-            // value as local time and does not shift it. A missing value passes null to ToDate.
-            _DateTimeStart = Conversions.ToString(DateTime.SpecifyKind(Conversions.ToDate(Parser.GetValue(el, "DateTimeStart", null)), DateTimeKind.Local));
+            // value as local time and does not shift it. A missing value leaves DateTimeStart null.
+            var dateTimeStart = Parser.GetValue(el, "DateTimeStart", null);
+            _DateTimeStart = dateTimeStart == null ? null : Conversions.ToString(DateTime.SpecifyKind(Conversions.ToDate(dateTimeStart), DateTimeKind.Local));
             _Duration = Parser.GetValue(el, "Duration", null);
         }
     }
