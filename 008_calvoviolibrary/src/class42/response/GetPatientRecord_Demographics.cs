@@ -152,8 +152,9 @@ namespace calvovio.library.class42.response
             _DateOfBirth = DateTime.SpecifyKind(_DateOfBirth.Value, DateTimeKind.Utc);
 
             _Sex = Parser.GetValue(el, "Sex", (string)null);
-            // MaritalStatus, Ethnicity and MainLanguage are never assigned here, so their
-            // properties stay null after loading.
+            _MaritalStatus = Parser.GetValue(el, "MaritalStatus", (string)null);
+            _Ethnicity = Parser.GetValue(el, "Ethnicity", (string)null);
+            _MainLanguage = Parser.GetValue(el, "MainLanguage", (string)null);
             _EnglishSpeaker = Parser.GetValue(el, "EnglishSpeaker", (string)null);
 
             // Address stays null when the reply has no Address element, so callers must check it
