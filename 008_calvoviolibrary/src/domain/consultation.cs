@@ -1,5 +1,6 @@
 using System;
 using System.Xml;
+using System.Globalization;
 
 namespace calvovio.library.domain
 {
@@ -93,7 +94,7 @@ namespace calvovio.library.domain
                 writer.WriteElementString("id", _id);
                 writer.WriteElementString("type", _type);
                 writer.WriteElementString("patient_id", _patientId);
-                writer.WriteElementString("on", _on.ToString("yyyy-MM-dd HH:mm:ss"));
+                writer.WriteElementString("on", _on.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
                 writer.WriteElementString("by_clinician_id", _byClinicianId);
                 writer.WriteElementString("at_location_id", _atLocationId);
                 writer.WriteElementString("at_location_name", _atLocationName);
