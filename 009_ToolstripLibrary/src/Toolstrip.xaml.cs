@@ -32,13 +32,16 @@ namespace ToolstripLibrary
         public event EventHandler OnDebugClicked;
         public event EventHandler OnTailLogClicked;
 
+        private bool handlersAttached;
+
         /// <summary>
         /// Wired to Loaded in the markup. Loaded can fire more than once if the control is re-added
-        /// to a tree, and each time adds another set of handlers, so events would then be raised
-        /// repeatedly.
+        /// to a tree, so the handlers are added only on the first call.
         /// </summary>
         public void Init(object sender, EventArgs e)
         {
+            if (handlersAttached) return;
+            handlersAttached = true;
             // The Loaded sender is passed on instead of the clicked item, so listeners always
             // receive the toolstrip rather than the menu entry.
             SettingsButton.Click += (s, args) => OnSettingsClicked?.Invoke(sender, EventArgs.Empty);
