@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Runtime.CompilerServices;
 using Microsoft.VisualBasic.CompilerServices;
+using System.Globalization;
 
 namespace calvovio.library 
 {
@@ -127,7 +128,7 @@ namespace calvovio.library
             }
             
             // Fixed format with a 24-hour clock, for example "2020-01-31 14:05:00".
-            oWriter.WriteElementString("start_dtg", this._startTime.ToString("yyyy-MM-dd HH:mm:ss"));
+            oWriter.WriteElementString("start_dtg", this._startTime.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
             // Duration is written in minutes, with 0 when unset, so a missing duration cannot be
             // told apart from a zero one. For example, 90 seconds gives 1.5.
             oWriter.WriteElementString("duration", XmlConvert.ToString(_duration.HasValue ? _duration.Value.TotalMinutes : 0.0));
@@ -456,8 +457,8 @@ namespace calvovio.library
 
             // A null value still produces an element here, an empty one, unlike waiting_area_id
             // and the other optional ids, which are left out.
-            w.WriteElementString("arrival_dtg", _arrivalTime.HasValue ? _arrivalTime.Value.ToString("yyyy-MM-dd HH:mm:ss") : null);
-            w.WriteElementString("departure_dtg", _departureTime.HasValue ? _departureTime.Value.ToString("yyyy-MM-dd HH:mm:ss") : null);
+            w.WriteElementString("arrival_dtg", _arrivalTime.HasValue ? _arrivalTime.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) : null);
+            w.WriteElementString("departure_dtg", _departureTime.HasValue ? _departureTime.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) : null);
 
             if (_consultingStaffId != null) {
                 w.WriteElementString("consulting_staff_id", _consultingStaffId);

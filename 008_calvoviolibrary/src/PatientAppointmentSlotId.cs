@@ -41,12 +41,12 @@ namespace calvovio.library
             if (this.BookedToUnregisteredPatient)
             {
                 // Example: slot "42" on 5 March 2024 gives "42-U|20240305".
-                str = string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "U", this.OnDate.ToString("yyyyMMdd") }));
+                str = string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "U", this.OnDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture) }));
             }
             else
             {
                 // Example: slot "42", 5 March 2024, patient "1001" gives "42-P|20240305|1001".
-                str = string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "P", this.OnDate.ToString("yyyyMMdd"), this._PatientId }));
+                str = string.Format("{0}{1}{2}", this.SlotId, '-', string.Join("|", new string[] { "P", this.OnDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture), this._PatientId }));
             }
             return str;
         }

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Text;
 using System.Xml;
 using Microsoft.VisualBasic.CompilerServices;
+using System.Globalization;
 
 namespace calvovio.library.domain
 {
@@ -688,7 +689,7 @@ namespace calvovio.library.domain
 			}
 			// Start time uses a fixed 24-hour format, e.g. 14:05 on 2 January 2020 becomes
 			// "2020-01-02 14:05:00".
-			writer2.WriteElementString("startTime", this._startTime.ToString("yyyy-MM-dd HH:mm:ss"));
+			writer2.WriteElementString("startTime", this._startTime.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
 			if (this._duration.HasValue) {
 				writer2.WriteElementString("duration", Conversions.ToString(this._duration.Value));
 			}
@@ -732,10 +733,10 @@ namespace calvovio.library.domain
 			}
 			writer2.WriteEndElement();
 			if (this._arrivalTime.HasValue) {
-				writer2.WriteElementString("arrival_time", this._arrivalTime.Value.ToString("yyyy-MM-dd HH:mm:ss"));
+				writer2.WriteElementString("arrival_time", this._arrivalTime.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
 			}
 			if (this._departureTime.HasValue) {
-				writer2.WriteElementString("departure_time", this._departureTime.Value.ToString("yyyy-MM-dd HH:mm:ss"));
+				writer2.WriteElementString("departure_time", this._departureTime.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
 			}
 			if (this._consultingStaffId != null) {
 				writer2.WriteElementString("consulting_staff_id", this._consultingStaffId);
@@ -913,7 +914,7 @@ namespace calvovio.library.domain
 			writer2.WriteElementString("term", ModCALVOVIO.CleanText(_codeTerm));
 			writer2.WriteElementString("description_id", _codeDescriptionId);
 			if (this._assignedDate.HasValue) {
-				writer2.WriteElementString("assigned_dtg", this._assignedDate.Value.ToString("yyyy-MM-dd HH:mm:ss"));
+				writer2.WriteElementString("assigned_dtg", this._assignedDate.Value.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
 			}
 			if (this._extension != null) {
 				writer2.WriteElementString("extension", ModCALVOVIO.CleanText(_extension));

@@ -6,6 +6,7 @@ using System.IO;
 using Microsoft.VisualBasic.CompilerServices;
 
 using calvovio.library.domain;
+using System.Globalization;
 
 namespace calvovio.library.domain
 {
@@ -223,7 +224,7 @@ namespace calvovio.library.domain
                 // always present.
                 if (_dob.HasValue == true)
                 {
-                    writer.WriteElementString("dob", _dob.Value.ToString("yyyy-MM-dd")); 
+                    writer.WriteElementString("dob", _dob.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)); 
                 }
                 else
                 {
@@ -232,7 +233,7 @@ namespace calvovio.library.domain
 
                 if (_dod.HasValue == true)
                 {
-                    writer.WriteElementString("dod", _dod.Value.ToString("yyyy-MM-dd")); 
+                    writer.WriteElementString("dod", _dod.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)); 
                 }
                 else
                 {

@@ -1,6 +1,7 @@
 namespace calvovio.library.class42.request
 {
     using System;
+    using System.Globalization;
     using System.Linq;
     using System.Xml;
     
@@ -216,19 +217,19 @@ namespace calvovio.library.class42.request
             // is dropped.
             if (MinEffectiveDate.HasValue)
             {
-                writer.WriteElementString("MinEffectiveDate", MinEffectiveDate.Value.ToString("yyyy-MM-dd"));
+                writer.WriteElementString("MinEffectiveDate", MinEffectiveDate.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
             }
             if (MaxEffectiveDate.HasValue)
             {
-                writer.WriteElementString("MaxEffectiveDate", MaxEffectiveDate.Value.ToString("yyyy-MM-dd"));
+                writer.WriteElementString("MaxEffectiveDate", MaxEffectiveDate.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
             }
             if (MinEntryDate.HasValue)
             {
-                writer.WriteElementString("MinEntryDate", MinEntryDate.Value.ToString("yyyy-MM-dd"));
+                writer.WriteElementString("MinEntryDate", MinEntryDate.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
             }
             if (MaxEntryDate.HasValue)
             {
-                writer.WriteElementString("MaxEntryDate", MaxEntryDate.Value.ToString("yyyy-MM-dd"));
+                writer.WriteElementString("MaxEntryDate", MaxEntryDate.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture));
             }
             // Each record type enabled below becomes an empty element; a type left false writes
             // nothing at all.
