@@ -36,7 +36,6 @@ Namespace calvovio.library
         End Function
 
         Public Shared Function Instance() As VisionFilingAPIManager
-            If _instance Is Nothing Then _instance = New VisionFilingAPIManager()
             Return _instance
         End Function
 
