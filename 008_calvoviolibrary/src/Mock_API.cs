@@ -391,8 +391,8 @@ namespace calvovio.library
         }
 
         /// <summary>
-        /// Setup can be called more than once. Organisations, staff, patients and attachments are
-        /// cleared before reloading, so their keys never clash.
+        /// Setup can be called more than once. Organisations, staff, patients, attachments, the
+        /// appointment configuration and the slots are cleared before reloading, so their keys never clash.
         /// </summary>
         public void Setup(XMLLogFile logger, System.Collections.Specialized.StringDictionary parameters, IClinicalAPI.Options options)
         {
@@ -546,8 +546,13 @@ namespace calvovio.library
             _attachmentLists.Clear();
             _downloadLists.Clear();
 
-            // These three lists and both slot dictionaries are not cleared here. A second Setup
-            // appends the configuration again and tries to re-add the same slot ids.
+            // The configuration and both slot dictionaries are rebuilt too, so a second Setup
+            // neither repeats the configuration nor re-adds the same slot ids.
+            _appointmentConfiguration.SlotTypes.Clear();
+            _appointmentConfiguration.Sites.Clear();
+            _appointmentConfiguration.ClinicTypes.Clear();
+            _bookedAppointmentSlots.Clear();
+            _availableAppointmentSlots.Clear();
             _appointmentConfiguration.SlotTypes.AddRange(domain.mock.appointment_slot_type.All);
             _appointmentConfiguration.Sites.AddRange(domain.mock.site.All);
             _appointmentConfiguration.ClinicTypes.AddRange(domain.mock.clinic_type.All);

@@ -279,6 +279,17 @@ namespace MockClinical.Tests
         }
 
         [Fact]
+        public void Setup_again_after_teardown_as_the_agent_reconnects()
+        {
+            var api = Join();
+            api.Teardown();
+            api.Setup(null, new StringDictionary());
+
+            Assert.Equal(3, api.appointment_slot_types.Count());
+            Assert.Equal(60, api.get_appointment_slots(DateTime.Today, DateTime.Today.AddDays(1)).Count);
+        }
+
+        [Fact]
         public void Booking_a_free_slot_and_refusing_a_booked_one()
         {
             var api = Join();
