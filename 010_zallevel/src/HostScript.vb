@@ -13,7 +13,7 @@ Public Class HostScriptv17
 								  If String.IsNullOrEmpty(patientId) Then Throw New ArgumentNullException(NameOf(patientId))
 								  If String.IsNullOrEmpty(appointmentId) Then Throw New ArgumentNullException(NameOf(appointmentId))
 
-								  Return ClinicalSystem.CancelAppointment(patientId, appointmentId)
+								  Return ClinicalSystem.CancelAppointment(TranslatePatientId(patientId, HostScriptv1.PatientIdDialects.localId), appointmentId)
 							  End Function)
 	End Function
 

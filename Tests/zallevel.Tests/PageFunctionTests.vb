@@ -161,7 +161,8 @@ Public Class AppointmentFunctions
         Dim open = f.Mock.get_appointment_slots(Date.Today, Date.Today).First().Id
         Dim booked = f.Mock.get_booked_appointments(1440, 1440).First().Id
         Assert.Equal(open, CStr(Result(f.Page.BookAppointment(nhs, "GP945309", open, today))))
-        Assert.Equal(booked, CStr(Result(f.Page.CancelAppointment("L122321", booked))))
+        Assert.Equal(booked, CStr(Result(f.Page.CancelAppointment(nhs, booked))))
+        Assert.ThrowsAny(Of Exception)(Function() Result(f.Page.CancelAppointment("L122321", booked)))
         Assert.Equal(booked, CStr(Result(f.Page.ArrivePatient(nhs, booked))))
         Assert.ThrowsAny(Of Exception)(Function() Result(f.Page.ArrivePatient(nhs, open)))
     End Sub
