@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
+using System.Globalization;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
@@ -90,6 +91,19 @@ namespace TppSystmOne.Tests
             Assert.Equal(Jane, _api.patient_search(new patient_search_criteria { NHS = Jane, Forename = "ja" }).matches.Single().ID);
             Assert.Empty(_api.patient_search(new patient_search_criteria { NHS = Jane, Forename = "Amy" }).matches);
             Assert.Empty(_api.patient_search(new patient_search_criteria { NHS = "9990009999" }).matches);
+
+            // A culture with another calendar (Buddhist years) still sends and reads ISO dates.
+            var culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("th-TH");
+            try
+            {
+                var byBirth = _api.patient_search(new patient_search_criteria { DateOfBirth = new DateTime(1980, 4, 12) }).matches.Single();
+                Assert.Equal((Jane, new DateTime(1980, 4, 12)), (byBirth.ID, byBirth.DOB.Value));
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = culture;
+            }
         }
 
         [Fact]

@@ -59,23 +59,23 @@ namespace calvovio.library.class42
         /// </summary>
         public static String FormatDateAsTPPString (DateTime dt)
         {
-            return dt.ToString (DateFormatString);
+            return dt.ToString (DateFormatString, CultureInfo.InvariantCulture);
         }
 
         /// <summary>
-        /// Neither formatter passes a culture, so the current culture's calendar and digits apply
-        /// to the output.
+        /// Both formatters write in the invariant culture, so the current culture's calendar and
+        /// time separator never reach the request.
         /// </summary>
         public static String FormatDateTimeAsTPPString(DateTime dt)
         {
-            return dt.ToString(DateAndTimeFormatString);
+            return dt.ToString(DateAndTimeFormatString, CultureInfo.InvariantCulture);
         }
 
         private static bool TryParseTPPStringToDate (string s, ref DateTime output)
         {
             // AssumeLocal marks the result as local time, since the accepted formats carry no zone
             // information.
-            if (!DateTime.TryParseExact(s, DateFormatStrings, null, DateTimeStyles.AssumeLocal, out output))
+            if (!DateTime.TryParseExact(s, DateFormatStrings, CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out output))
                 return false;
 
             return true;
