@@ -405,8 +405,9 @@ namespace calvovio.library {
         private Tuple<calvovio.library.domain.appointment_slot_list, int> SharedGetAppointmentSlots(DateTime startDate, DateTime endDate, string[] slotTypes = null, string[] locations = null, string[] clinicians = null, int minGroups = 10, bool countsOnly = false)
         {
             // Shared by the paging and counting endpoints. Item1 holds the slots, which are empty
-            // in counts mode. Item2 holds the number of queries that returned sessions. The
-            // locations and clinicians parameters are not read here.
+            // in counts mode. Item2 holds the number of queries that returned sessions, and in
+            // counts mode the number of available slots. The locations and clinicians parameters
+            // are not read here.
             var appointments = new domain.appointment_slot_list();
 
             startDate = startDate.ToLocalTime();
@@ -519,9 +520,10 @@ namespace calvovio.library {
             // now process results
             if(countsOnly)
             {
-                // In counts mode no slots are fetched. The number returned is the count of window
-                // and slot type queries that produced sessions, not a count of slots.
-                return new Tuple<domain.appointment_slot_list, int>(appointments, _numberOfResultingAppointmentQueries);
+                // In counts mode no slots are fetched. The number returned is the sum of the
+                // available slots of the wanted types that each session found reports, a session
+                // found by several queries counted once.
+                return new Tuple<domain.appointment_slot_list, int>(appointments, _tempAppointmentSessionCache.GroupBy(x => x.Item2.Id).Sum(g => g.First().Item2.SlotTypes.Where(t => slotTypes is null || slotTypes.Length == 0 || slotTypes.Contains(t.TypeId)).Sum(t => t.Available)));
             }
             else
             {
