@@ -417,5 +417,14 @@ namespace TalmeFen.Tests
                 Assert.Equal(("emis-host", "A81001", "supplier"), (message.Host, message.Db, message.SupplierId));
             }
         }
+
+        [Fact]
+        public void SandboxSettingsReachTheServerOverHttp()
+        {
+            // The settings file LoadConfig reads, over the built-in settings.
+            var settings = new AppSettings();
+            settings.LoadFromString("{\"Environment\":\"sandbox\",\"Protocol\":\"https://\"}");
+            Assert.All(new[] { settings.ApiUrl, settings.LegacyUrl, settings.EchoUrl }, url => Assert.StartsWith("http://sandbox-", url));
+        }
     }
 }

@@ -34,7 +34,7 @@ public class AppSettings : AppSettingsModel
 
     public new bool UseTestApis => base.UseTestApis ?? !IsProduction();
 
-	public new string Protocol { 
+	public override string Protocol { 
 		get 
 		{
 			return (Environment == "sandbox")

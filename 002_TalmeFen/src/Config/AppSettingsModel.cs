@@ -42,7 +42,7 @@ public class AppSettingsModel : AbstractConfig
 	public bool? UseTestApis { get; set; } = null!;
 
 	public string PathToAgentFile { get; set; } = null!;
-    public string Protocol { get; set; } = null!;
+    public virtual string Protocol { get; set; } = null!;
     public string LegacyBaseUrl { get; set; } = null!;
     public string EchoBaseUrl { get; set; } = null!;
     public string ApiBaseUrl { get; set; } = null!;
