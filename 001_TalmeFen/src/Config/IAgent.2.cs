@@ -6,7 +6,7 @@ namespace TalmeFen.Config
     /// Holds registration credentials, token and loaded settings; GetModel produces the form that
     /// is saved.
     /// </summary>
-    public interface IAgent
+    public partial interface IAgent
     {
         string OdsCode { get; set; }
         string Name { get; set; }

@@ -1,6 +1,6 @@
 namespace TalmeFen.Config
 {
-    public interface IAgent : IAgentModel
+    public partial interface IAgent : IAgentModel
     {
     }
 }
